@@ -16,7 +16,7 @@ Partial Module solrazoLATool
         Application.Worksheets("Data_Login").Select()
         Application.ActiveSheet.Range("N2").Value = "Have logged in"
         Application.ActiveSheet.Range("N3").Value = "Never logged in"
-        Dim loginArray(,) = Application.ActiveSheet.Range("N2:N3").value
+        Dim loginArray = Application.ActiveSheet.Range("N2:N3").value
 
         ' O2 divides by Overview!F3, which is written below; Excel recalculates once F3 is filled.
         ' If F3 is zero, O2 and every percentage built from it show #DIV/0!.
