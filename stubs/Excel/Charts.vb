@@ -41,14 +41,13 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
 
         ''' <summary>Adds an embedded chart of that XlChartType at that place and size (points); named "Chart n".</summary>
-        Public Function AddChart(Optional XlChartType As Object = Nothing, Optional Left As Object = Nothing, Optional Top As Object = Nothing,
-                                 Optional Width As Object = Nothing, Optional Height As Object = Nothing) As Shape
+        Public Function AddChart(XlChartType As Object, Left As Object, Top As Object, Width As Object, Height As Object) As Shape
             made += 1
-            Dim co As New ChartObject(sheet, "Chart " & made, If(XlChartType, CObj(51))) ' xlColumnClustered by default
-            co.Left = If(Left Is Nothing, 0.0, CDbl(Left))
-            co.Top = If(Top Is Nothing, 0.0, CDbl(Top))
-            co.Width = If(Width Is Nothing, 360.0, CDbl(Width))
-            co.Height = If(Height Is Nothing, 216.0, CDbl(Height))
+            Dim co As New ChartObject(sheet, "Chart " & made, XlChartType)
+            co.Left = CDbl(Left)
+            co.Top = CDbl(Top)
+            co.Width = CDbl(Width)
+            co.Height = CDbl(Height)
             list.Add(co.Shape)
             Return co.Shape
         End Function
@@ -89,7 +88,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property Line As New LineFormat()
 
         ''' <summary>Selects the shape: its chart becomes the ActiveChart.</summary>
-        Public Sub [Select](Optional Replace As Object = Nothing)
+        Public Sub [Select]()
             ChartObject.Select()
         End Sub
     End Class
@@ -111,7 +110,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property Name As String
 
         ''' <summary>Selects the chart: it becomes the ActiveChart.</summary>
-        Public Sub [Select](Optional Replace As Object = Nothing)
+        Public Sub [Select]()
             Application.Instance.ActiveChartValue = Chart
         End Sub
     End Class
@@ -148,14 +147,14 @@ Namespace Microsoft.Office.Interop.Excel
 
         ''' <summary>
         ''' Plots the source range: PlotBy xlColumns (2) makes one series per column, xlRows (1) one
-        ''' per row (default: by columns when there are at least as many rows as columns). A first
+        ''' per row. A first
         ''' row whose cells hold text names the series; a first column holding no numbers gives the
         ''' categories; on an XY scatter chart the first column gives the X values.
         ''' </summary>
-        Public Sub SetSourceData(Source As Range, Optional PlotBy As Object = Nothing)
+        Public Sub SetSourceData(Source As Range, PlotBy As Object)
             Dim a As Area = Source.Areas(0)
             Dim ws As Worksheet = Source.Sheet
-            Dim byColumns As Boolean = If(PlotBy Is Nothing, a.Row2 - a.Row1 >= a.Col2 - a.Col1, CInt(PlotBy) = 2)
+            Dim byColumns As Boolean = CInt(PlotBy) = 2
             ' Lines are the columns (or rows) that become series; each line's cells are its points.
             Dim lines As Integer = If(byColumns, a.Col2 - a.Col1 + 1, a.Row2 - a.Row1 + 1)
             Dim length As Integer = If(byColumns, a.Row2 - a.Row1 + 1, a.Col2 - a.Col1 + 1)

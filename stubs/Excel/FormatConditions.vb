@@ -258,7 +258,7 @@ Namespace Microsoft.Office.Interop.Excel
             _type = type
         End Sub
 
-        Public Sub Modify(newtype As Object, Optional newvalue As Object = Nothing)
+        Public Sub Modify(newtype As Object, newvalue As Object)
             _type = newtype
             _value = newvalue
         End Sub

@@ -48,7 +48,9 @@ Namespace Microsoft.Office.Interop.Excel
             If CInt(Orientation) <> 1 Then Throw New NotSupportedException("Only top-to-bottom sorting (xlTopToBottom) is supported.")
             Dim a As Area = rng.Areas(0)
             Dim first As Integer = a.Row1 + If(CInt(Header) = 1, 1, 0)
-            Dim n As Integer = a.Row2 - first + 1
+            ' Rows below the sheet's last used row are empty and stay last, so a whole-column range ends there.
+            Dim last As Integer = Math.Min(a.Row2, rng.Sheet.MaxRow)
+            Dim n As Integer = last - first + 1
             If n < 2 Then Return
 
             Dim keyCols As New List(Of Integer)
@@ -78,7 +80,7 @@ Namespace Microsoft.Office.Interop.Excel
 
             ' order(t) is the row (0-based) that moves to row t; follow each cycle through one spare row
             ' below everything on the sheet.
-            Dim spare As Integer = Math.Max(ws.MaxRow, a.Row2) + 1
+            Dim spare As Integer = ws.MaxRow + 1
             Dim done(n - 1) As Boolean
             For start As Integer = 0 To n - 1
                 If done(start) OrElse order(start) = start Then Continue For
@@ -152,7 +154,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
 
         ''' <summary>Adds a key: the column of Key, SortOn xlSortOnValues (0), Order xlAscending (1) or xlDescending (2).</summary>
-        Public Function Add(Key As Range, Optional SortOn As Object = 0, Optional Order As Object = 1, Optional DataOption As Object = 0) As SortField
+        Public Function Add(Key As Range, SortOn As Object, Order As Object, DataOption As Object) As SortField
             Dim f As New SortField(Key, SortOn, Order, DataOption)
             Items.Add(f)
             Return f
