@@ -263,13 +263,13 @@ Namespace Microsoft.Office.Interop.Excel
             _value = newvalue
         End Sub
 
-        Public ReadOnly Property Type As Object
+        Friend ReadOnly Property Type As Object
             Get
                 Return _type
             End Get
         End Property
 
-        Public ReadOnly Property Value As Object
+        Friend ReadOnly Property Value As Object
             Get
                 Return _value
             End Get
