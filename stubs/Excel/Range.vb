@@ -86,6 +86,8 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
 
         Private Sub Write(value As Object)
+            Dim source As Range = TryCast(value, Range)
+            If source IsNot Nothing Then value = source.Value
             For Each a In Areas
                 Dim arr As Array = TryCast(value, Array)
                 If arr Is Nothing Then
@@ -532,10 +534,11 @@ Namespace Microsoft.Office.Interop.Excel
             Get
                 Dim a As Area = Bounds()
                 Dim h As Double = Sheet.RowHeightOf(a.Row1)
-                For Each kv In Sheet.RowHeights
-                    If kv.Key >= a.Row1 AndAlso kv.Key <= a.Row2 AndAlso kv.Value <> h Then Return Nothing
+                ' Rows past the last changed one all have the default height: checking one of them is enough.
+                Dim last As Integer = Math.Min(a.Row2, If(Sheet.RowHeights.Count = 0, a.Row1, Math.Max(a.Row1, Sheet.RowHeights.Keys.Max() + 1)))
+                For r As Integer = a.Row1 To last
+                    If Sheet.RowHeightOf(r) <> h Then Return Nothing
                 Next
-                If h <> Sheet.DefaultRowHeight AndAlso a.Row2 - a.Row1 + 1 > Sheet.RowHeights.Count Then Return Nothing
                 Return h
             End Get
             Set(value As Object)
@@ -660,6 +663,11 @@ Namespace Microsoft.Office.Interop.Excel
                 constant = Convert.ToDouble(value, CultureInfo.InvariantCulture)
             Else
                 ParseText(value.ToString(), formula, constant, format)
+            End If
+            Dim current As Cell = ws.CellAt(row, col, False)
+            If current IsNot Nothing AndAlso current.NumberFormat = "@" AndAlso TypeOf value Is String AndAlso CStr(value).Length > 0 Then
+                ' A text-formatted cell takes typed text as it is.
+                formula = Nothing : constant = CStr(value) : format = Nothing
             End If
             If formula Is Nothing AndAlso constant Is Nothing Then
                 Dim existing As Cell = ws.CellAt(row, col, False)

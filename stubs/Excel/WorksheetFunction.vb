@@ -218,6 +218,16 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>A 0-based grid as Excel hands it to code: 1-based 2-D, or 1-based 1-D when it is one row.</summary>
         Private Shared Function Result1(g As Object(,)) As Object
             Dim rows As Integer = g.GetLength(0), cols As Integer = g.GetLength(1)
+            ' Numbers come back as Double, as Excel holds them.
+            For i As Integer = 0 To rows - 1
+                For j As Integer = 0 To cols - 1
+                    Dim v As Object = g(i, j)
+                    If v IsNot Nothing AndAlso Not TypeOf v Is Double AndAlso Not TypeOf v Is Boolean AndAlso Not TypeOf v Is String AndAlso
+                       Not TypeOf v Is Date AndAlso (TypeOf v Is [Enum] OrElse TypeOf v Is IConvertible AndAlso IsNumeric(v)) Then
+                        g(i, j) = Convert.ToDouble(v, CultureInfo.InvariantCulture)
+                    End If
+                Next
+            Next
             If rows = 1 Then
                 ' A 1-based 1-D array is an Object[*], as the interop hands it too.
                 Dim row As Array = Array.CreateInstance(GetType(Object), {cols}, {1})
