@@ -269,26 +269,6 @@ Namespace Microsoft.Office.Interop.Excel
             Return wb
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(Index As Object) As Workbook
-            Get
-                If TypeOf Index Is String Then
-                    For Each wb In List
-                        If String.Equals(wb.Name, CStr(Index), StringComparison.OrdinalIgnoreCase) Then Return wb
-                    Next
-                    Throw New COMException("Subscript out of range", &H8002000B)
-                End If
-                Dim i As Integer = CInt(Index)
-                If i < 1 OrElse i > List.Count Then Throw New COMException("Subscript out of range", &H8002000B)
-                Return List(i - 1)
-            End Get
-        End Property
-
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return List.ToList().GetEnumerator()
         End Function

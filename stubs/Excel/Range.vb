@@ -264,28 +264,10 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        Public ReadOnly Property EntireColumn As Range
-            Get
-                Return New Range(Sheet, Areas.Select(Function(a) New Area(1, a.Col1, MaxRows, a.Col2)).ToList(), RangeKind.Columns)
-            End Get
-        End Property
-
-        Public ReadOnly Property Worksheet As Worksheet
-            Get
-                Return Sheet
-            End Get
-        End Property
-
         ''' <summary>"$A$1:$B$3" (one cell "$A$1", whole columns "$A:$A", whole rows "$1:$1"), areas joined by ",".</summary>
-        Public ReadOnly Property Address(Optional RowAbsolute As Object = Nothing, Optional ColumnAbsolute As Object = Nothing,
-                                         Optional ReferenceStyle As Object = Nothing, Optional External As Object = Nothing,
-                                         Optional RelativeTo As Object = Nothing) As String
+        Public ReadOnly Property Address As String
             Get
-                Dim rowAbs As Boolean = RowAbsolute Is Nothing OrElse CBool(RowAbsolute)
-                Dim colAbs As Boolean = ColumnAbsolute Is Nothing OrElse CBool(ColumnAbsolute)
-                Dim text As String = String.Join(",", Areas.Select(Function(a) A1.Format(a, rowAbs, colAbs)))
-                If External IsNot Nothing AndAlso CBool(External) Then text = "[" & Sheet.Book.Name & "]" & Sheet.Name & "!" & text
-                Return text
+                Return String.Join(",", Areas.Select(Function(a) A1.Format(a, True, True)))
             End Get
         End Property
 
@@ -409,20 +391,6 @@ Namespace Microsoft.Office.Interop.Excel
             Return True
         End Function
 
-        ''' <summary>Clears the contents and keeps the formats.</summary>
-        Public Function ClearContents() As Object
-            For Each a In Areas
-                For Each kv In Sheet.AllCells().ToList()
-                    Dim k As Area = kv.Key
-                    If k.Row1 >= a.Row1 AndAlso k.Row1 <= a.Row2 AndAlso k.Col1 >= a.Col1 AndAlso k.Col1 <= a.Col2 Then
-                        Entry.Enter(Sheet, k.Row1, k.Col1, Nothing)
-                    End If
-                Next
-            Next
-            Touch()
-            Return True
-        End Function
-
         ''' <summary>
         ''' Removes the rows of the range whose values in the given columns (1-based within the range,
         ''' one number or an array of them) repeat an earlier row's; the rows below move up within the range.
@@ -496,7 +464,7 @@ Namespace Microsoft.Office.Interop.Excel
             Touch()
         End Sub
 
-        Public Sub UnMerge()
+        Private Sub UnMerge()
             For Each area In Areas
                 Dim a As Area = area
                 Sheet.Merges.RemoveAll(Function(m) Overlaps(m, a))

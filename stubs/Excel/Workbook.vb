@@ -28,18 +28,6 @@ Namespace Microsoft.Office.Interop.Excel
             ActiveSheetObject = ws
         End Sub
 
-        Public ReadOnly Property Name As String
-            Get
-                Return _name
-            End Get
-        End Property
-
-        Public ReadOnly Property FullName As String
-            Get
-                Return If(_fullName, _name)
-            End Get
-        End Property
-
         Public ReadOnly Property Worksheets As Sheets
             Get
                 Return _sheets
@@ -49,24 +37,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property Sheets As Sheets
             Get
                 Return _sheets
-            End Get
-        End Property
-
-        Public ReadOnly Property ActiveSheet As Object
-            Get
-                Return ActiveSheetObject
-            End Get
-        End Property
-
-        Public ReadOnly Property ProtectStructure As Boolean
-            Get
-                Return _protectStructure
-            End Get
-        End Property
-
-        Public ReadOnly Property ProtectWindows As Boolean
-            Get
-                Return _protectWindows
             End Get
         End Property
 

@@ -120,10 +120,6 @@ Namespace Microsoft.Office.Interop.Excel
             Book.Activate(Me)
         End Sub
 
-        Public Sub Activate()
-            [Select]()
-        End Sub
-
         Friend ReadOnly Property IsVisible As Boolean
             Get
                 Return _visibility = XlSheetVisibility.xlSheetVisible
