@@ -217,6 +217,8 @@ Namespace Microsoft.Office.Interop.Excel
             If Not (Char.IsDigit(c0) OrElse c0 = "."c OrElse c0 = "-"c OrElse c0 = "+"c) Then Return False
             Dim percent As Boolean = t.EndsWith("%")
             If percent Then t = t.Substring(0, t.Length - 1).TrimEnd()
+            ' Thousands separators only in their places ("1,234.5"), as Excel reads typed numbers.
+            If t.IndexOf(","c) >= 0 AndAlso Not System.Text.RegularExpressions.Regex.IsMatch(t, "^[+-]?\d{1,3}(,\d{3})+(\.\d*)?$") Then Return False
             If Double.TryParse(t, NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, d) Then
                 If percent Then d /= 100
                 Return True
