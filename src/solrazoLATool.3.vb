@@ -226,7 +226,7 @@ Partial Module solrazoLATool
 
         On Error GoTo err_handler
         Dim grade As String = ""
-        Dim row As Integer = 0
+        Dim row As Integer = -1
         Dim time As Date
         Dim first As Boolean
         Dim second As Boolean
@@ -249,8 +249,8 @@ Partial Module solrazoLATool
                     Exit For
                 End If
                 If third And fourth Then
-                    ' row = 0 serves as the marker for "nothing chosen yet".
-                    If row = 0 Then
+                    ' row = -1 serves as the marker for "nothing chosen yet".
+                    If row = -1 Then
                         row = j
                         grade = source(2, j)
                         time = source(6, j)
@@ -284,7 +284,7 @@ err_handler:
     ''' </summary>
     Private Function grade_high(ByVal source As Object(,), ByVal result As Object(,), ByVal i As Integer) As Object()
         Dim grade As Double = 0.0
-        Dim row As Integer = 0
+        Dim row As Integer = -1
         Dim time As Date
         Dim first As Boolean
         Dim second As Boolean
@@ -304,7 +304,7 @@ err_handler:
                     Exit For
                 End If
                 If third And fourth Then
-                    If row = 0 Then
+                    If row = -1 Then
                         row = j
                         grade = source(2, j)
                         time = source(6, j)
@@ -331,7 +331,7 @@ err_handler:
     ''' </summary>
     Private Function grade_low(ByVal source As Object(,), ByVal result As Object(,), ByVal i As Integer) As Object()
         Dim grade As Double = 0.0
-        Dim row As Integer = 0
+        Dim row As Integer = -1
         Dim time As Date
         Dim first As Boolean
         Dim second As Boolean
@@ -351,7 +351,7 @@ err_handler:
                     Exit For
                 End If
                 If third And fourth Then
-                    If row = 0 Then
+                    If row = -1 Then
                         row = j
                         grade = source(2, j)
                         time = source(6, j)
@@ -379,7 +379,7 @@ err_handler:
     ''' </summary>
     Private Function grade_first(ByVal source As Object(,), ByVal result As Object(,), ByVal i As Integer) As Object()
         Dim grade As String = ""
-        Dim row As Integer = 0
+        Dim row As Integer = -1
         Dim time As Date
         Dim first As Boolean
         Dim second As Boolean
@@ -399,7 +399,7 @@ err_handler:
                     Exit For
                 End If
                 If third And fourth Then
-                    If row = 0 Then
+                    If row = -1 Then
                         row = j
                         grade = source(2, j)
                         time = source(6, j)
