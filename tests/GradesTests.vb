@@ -1,0 +1,38 @@
+Imports LAtool2_3
+
+Public Class GradesTests
+    <Fact>
+    Public Sub GradesGiveEachStudentTheFinalGradeOfEachItemsRule()
+        OnUiThread(Sub()
+                       ImportTests.Import()
+                       Dim shown = Answering(Sub() Call New Ribbon().EDCLAToolButton2(Nothing))
+                       Assert.Empty(shown)
+                       Dim grades = Excel.Worksheets("GradeCenter")
+                       Assert.Equal({"Quiz 1", "Quiz 2", "Quiz 3", "Quiz 4", "Quiz 5"}, CType(grades.Range("C3:G3").Value, Object(,)).Cast(Of Object)())
+                       ' Last (the later attempt, though listed first), Highest, Lowest (s004's
+                       ' override wins over its attempt), First (the earlier attempt), Average.
+                       Dim expected = {{80.0, 42.0, 12.0, 5.0, 60.0},
+                                       {65.0, 38.0, 18.0, 6.0, 40.0},
+                                       {90.0, 30.0, 9.0, 8.0, 85.0},
+                                       {55.0, 44.0, 19.0, 4.0, 65.0}}
+                       Dim actual As Object(,) = grades.Range("C4:G7").Value
+                       For s = 0 To 3
+                           For g = 0 To 4
+                               Assert.Equal(expected(s, g), CDbl(actual(s + 1, g + 1)))
+                           Next
+                       Next
+                       Dim correlation = Excel.Worksheets("Correlation").Range("B5").Value
+                       Assert.InRange(CDbl(correlation), -1.0, 1.0)
+                   End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub GradesBeforeAnImportAskForTheImport()
+        OnUiThread(Sub()
+                       Excel.Workbooks.Add()
+                       Dim shown = Answering(Sub() Call New Ribbon().EDCLAToolButton2(Nothing))
+                       Assert.Equal({"Import data first: Please import data first"}, shown)
+                       Assert.Equal({"Sheet1"}, ImportTests.SheetNames())
+                   End Sub)
+    End Sub
+End Class
