@@ -47,11 +47,6 @@ Namespace Microsoft.Office.Interop.Excel
         xlUp = -4162
     End Enum
 
-    Public Enum XlDeleteShiftDirection
-        xlShiftToLeft = -4159
-        xlShiftUp = -4162
-    End Enum
-
     Public Enum XlLineStyle
         xlContinuous = 1
     End Enum

@@ -352,25 +352,10 @@ Namespace Microsoft.Office.Interop.Excel
         ''' Deletes the cells: whole rows move the rows below up, whole columns move the columns to the
         ''' right left; other cells move up or left (Shift, else up when the range is wider than tall).
         ''' </summary>
-        Public Function Delete(Optional Shift As Object = Nothing) As Object
-            For Each a In Areas.OrderByDescending(Function(x) x.Row1).ThenByDescending(Function(x) x.Col1)
-                If a.Col1 = 1 AndAlso a.Col2 = MaxColumns Then
-                    Sheet.DeleteRows(a.Row1, a.Row2, 1, MaxColumns)
-                ElseIf a.Row1 = 1 AndAlso a.Row2 = MaxRows Then
-                    Sheet.DeleteColumns(a.Col1, a.Col2, 1, MaxRows)
-                Else
-                    Dim up As Boolean
-                    If Shift IsNot Nothing Then
-                        up = CInt(Shift) = XlDeleteShiftDirection.xlShiftUp
-                    Else
-                        up = (a.Col2 - a.Col1) >= (a.Row2 - a.Row1)
-                    End If
-                    If up Then
-                        Sheet.DeleteRows(a.Row1, a.Row2, a.Col1, a.Col2)
-                    Else
-                        Sheet.DeleteColumns(a.Col1, a.Col2, a.Row1, a.Row2)
-                    End If
-                End If
+        Public Function Delete() As Object
+            ' The add-in deletes only whole rows: the cells below move up.
+            For Each a In Areas.OrderByDescending(Function(x) x.Row1)
+                Sheet.DeleteRows(a.Row1, a.Row2, a.Col1, a.Col2)
             Next
             Return True
         End Function

@@ -255,43 +255,6 @@ Namespace Microsoft.Office.Interop.Excel
             Touch()
         End Sub
 
-        ''' <summary>Deletes the columns from col1 to col2 (within rows row1..row2), moving the cells to the right left.</summary>
-        Friend Sub DeleteColumns(col1 As Integer, col2 As Integer, row1 As Integer, row2 As Integer)
-            Dim n As Integer = col2 - col1 + 1
-            Dim entire As Boolean = row1 = 1 AndAlso row2 = MaxRows
-            Dim cells = AllCells().Where(Function(kv) kv.Key.Row1 >= row1 AndAlso kv.Key.Row1 <= row2 AndAlso kv.Key.Col1 >= col1).
-                                   OrderBy(Function(kv) kv.Key.Col1).ToList()
-            For Each kv In cells
-                If kv.Key.Col1 <= col2 Then RemoveCell(kv.Key.Row1, kv.Key.Col1)
-            Next
-            For Each kv In cells
-                If kv.Key.Col1 > col2 Then MoveCell(kv.Key.Row1, kv.Key.Col1, kv.Key.Row1, kv.Key.Col1 - n)
-            Next
-            ShiftStyles(Function(r, c) If(r < row1 OrElse r > row2 OrElse c < col1, Tuple.Create(r, c),
-                                          If(c <= col2, Nothing, Tuple.Create(r, c - n))))
-            If entire Then
-                Dim widths = ColumnWidths.ToList()
-                ColumnWidths.Clear()
-                For Each kv In widths
-                    If kv.Key < col1 Then
-                        ColumnWidths(kv.Key) = kv.Value
-                    ElseIf kv.Key > col2 Then
-                        ColumnWidths(kv.Key - n) = kv.Value
-                    End If
-                Next
-            End If
-            For i As Integer = Merges.Count - 1 To 0 Step -1
-                Dim m As Area = Merges(i)
-                If m.Row2 < row1 OrElse m.Row1 > row2 OrElse m.Col2 < col1 Then Continue For
-                If m.Col1 > col2 AndAlso m.Row1 >= row1 AndAlso m.Row2 <= row2 Then
-                    Merges(i) = New Area(m.Row1, m.Col1 - n, m.Row2, m.Col2 - n)
-                Else
-                    Merges.RemoveAt(i)
-                End If
-            Next
-            Touch()
-        End Sub
-
         Private Sub ShiftStyles(move As Func(Of Integer, Integer, Tuple(Of Integer, Integer)))
             If Styles.Count = 0 Then Return
             Dim old = Styles.ToList()
