@@ -3,11 +3,20 @@
 ' it applies to; a range's FormatConditions are the rules that touch the range.
 Namespace Microsoft.Office.Interop.Excel
 
-    ''' <summary>What every conditional-format rule tells the sheet that holds it.</summary>
-    Friend Interface IConditionRule
-        ''' <summary>The cells the rule applies to.</summary>
-        ReadOnly Property AppliesTo As List(Of Area)
-    End Interface
+    ''' <summary>What every conditional-format rule has: the sheet that holds it and the cells it applies to.</summary>
+    Public MustInherit Class ConditionRule
+        Private ReadOnly sheet As Worksheet
+        Friend ReadOnly AppliesTo As List(Of Area)
+
+        Friend Sub New(sheet As Worksheet, areas As List(Of Area))
+            Me.sheet = sheet
+            AppliesTo = areas.ToList()
+        End Sub
+
+        Public Sub SetFirstPriority()
+            sheet.MakeFirstPriority(Me)
+        End Sub
+    End Class
 
     ''' <summary>Rectangle arithmetic for the cells a rule applies to.</summary>
     Friend Module AreaMath
@@ -37,10 +46,10 @@ Namespace Microsoft.Office.Interop.Excel
 
     Partial Public Class Worksheet
         ''' <summary>The sheet's conditional-format rules, first priority first.</summary>
-        Friend ReadOnly ConditionRules As New List(Of IConditionRule)
+        Friend ReadOnly ConditionRules As New List(Of ConditionRule)
 
         ''' <summary>Moves a rule to the top of the sheet's priority order.</summary>
-        Friend Sub MakeFirstPriority(rule As IConditionRule)
+        Friend Sub MakeFirstPriority(rule As ConditionRule)
             ConditionRules.Remove(rule)
             ConditionRules.Insert(0, rule)
         End Sub
@@ -64,7 +73,7 @@ Namespace Microsoft.Office.Interop.Excel
             Me.areas = areas
         End Sub
 
-        Private Function Touching() As List(Of IConditionRule)
+        Private Function Touching() As List(Of ConditionRule)
             Return sheet.ConditionRules.Where(Function(r) AreaMath.Intersects(r.AppliesTo, areas)).ToList()
         End Function
 
@@ -99,7 +108,7 @@ Namespace Microsoft.Office.Interop.Excel
             Next
         End Sub
 
-        Private Function Added(rule As IConditionRule) As Object
+        Private Function Added(rule As ConditionRule) As Object
             sheet.ConditionRules.Add(rule)
             Return rule
         End Function
@@ -126,28 +135,16 @@ Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>An icon-set rule.</summary>
     Public Class IconSetCondition
-        Implements IConditionRule
+        Inherits ConditionRule
 
-        Private ReadOnly sheet As Worksheet
-        Private ReadOnly cells As List(Of Area)
         Private _iconSet As Object
         Private ReadOnly _criteria As New IconCriteria()
 
         Friend Sub New(sheet As Worksheet, areas As List(Of Area))
-            Me.sheet = sheet
-            cells = areas.ToList()
+            MyBase.New(sheet, areas)
             IconSet = 4 ' xl3TrafficLights1
         End Sub
 
-        Friend ReadOnly Property AppliesTo As List(Of Area) Implements IConditionRule.AppliesTo
-            Get
-                Return cells
-            End Get
-        End Property
-
-        Public Sub SetFirstPriority()
-            sheet.MakeFirstPriority(Me)
-        End Sub
 
         Public Property ReverseOrder As Object = False
         Public Property ShowIconOnly As Object = False
@@ -217,25 +214,13 @@ Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>A data-bar rule.</summary>
     Public Class Databar
-        Implements IConditionRule
+        Inherits ConditionRule
 
-        Private ReadOnly sheet As Worksheet
-        Private ReadOnly cells As List(Of Area)
 
         Friend Sub New(sheet As Worksheet, areas As List(Of Area))
-            Me.sheet = sheet
-            cells = areas.ToList()
+            MyBase.New(sheet, areas)
         End Sub
 
-        Friend ReadOnly Property AppliesTo As List(Of Area) Implements IConditionRule.AppliesTo
-            Get
-                Return cells
-            End Get
-        End Property
-
-        Public Sub SetFirstPriority()
-            sheet.MakeFirstPriority(Me)
-        End Sub
 
         Public Property ShowValue As Object = True
         ''' <summary>Shortest bar: xlConditionValueAutomaticMin until modified.</summary>
@@ -292,27 +277,15 @@ Namespace Microsoft.Office.Interop.Excel
 
     ''' <summary>A two- or three-colour scale rule.</summary>
     Public Class ColorScale
-        Implements IConditionRule
+        Inherits ConditionRule
 
-        Private ReadOnly sheet As Worksheet
-        Private ReadOnly cells As List(Of Area)
         Private ReadOnly _criteria As ColorScaleCriteria
 
         Friend Sub New(sheet As Worksheet, areas As List(Of Area), colors As Integer)
-            Me.sheet = sheet
-            cells = areas.ToList()
+            MyBase.New(sheet, areas)
             _criteria = New ColorScaleCriteria(colors)
         End Sub
 
-        Friend ReadOnly Property AppliesTo As List(Of Area) Implements IConditionRule.AppliesTo
-            Get
-                Return cells
-            End Get
-        End Property
-
-        Public Sub SetFirstPriority()
-            sheet.MakeFirstPriority(Me)
-        End Sub
 
         Public ReadOnly Property ColorScaleCriteria As ColorScaleCriteria
             Get
