@@ -151,14 +151,10 @@ Namespace Microsoft.Office.Interop.Excel
         ''' Asks for a file to open: the chosen path with backslashes, as Excel on Windows gives it, or
         ''' False on cancel. FileFilter is Excel's "Description (*.ext), *.ext[, …]" text.
         ''' </summary>
-        Public Function GetOpenFilename(Optional FileFilter As Object = Nothing, Optional FilterIndex As Object = Nothing,
-                                        Optional Title As Object = Nothing, Optional ButtonText As Object = Nothing,
-                                        Optional MultiSelect As Object = Nothing) As Object
+        Public Function GetOpenFilename(Optional FileFilter As Object = Nothing) As Object
             If OpenFilenameAnswer IsNot Nothing Then Return Answer(OpenFilenameAnswer)
             Using dlg As New OpenFileDialog()
                 dlg.Filter = DialogFilter(FileFilter)
-                If FilterIndex IsNot Nothing Then dlg.FilterIndex = CInt(FilterIndex)
-                If Title IsNot Nothing Then dlg.Title = CStr(Title)
                 dlg.CheckFileExists = True
                 If dlg.ShowDialog() <> DialogResult.OK Then Return False
                 Return WindowsPath(dlg.FileName)
@@ -167,12 +163,10 @@ Namespace Microsoft.Office.Interop.Excel
 
         ''' <summary>Asks for a file name to save under: the path with backslashes, or False on cancel.</summary>
         Public Function GetSaveAsFilename(Optional InitialFileName As Object = Nothing, Optional FileFilter As Object = Nothing,
-                                          Optional FilterIndex As Object = Nothing, Optional Title As Object = Nothing,
-                                          Optional ButtonText As Object = Nothing) As Object
+                                          Optional Title As Object = Nothing) As Object
             If SaveAsFilenameAnswer IsNot Nothing Then Return Answer(SaveAsFilenameAnswer)
             Using dlg As New SaveFileDialog()
                 dlg.Filter = DialogFilter(FileFilter)
-                If FilterIndex IsNot Nothing Then dlg.FilterIndex = CInt(FilterIndex)
                 If Title IsNot Nothing Then dlg.Title = CStr(Title)
                 If InitialFileName IsNot Nothing Then dlg.FileName = CStr(InitialFileName).Replace("\"c, "/"c)
                 dlg.OverwritePrompt = False ' Excel's dialog leaves that to SaveAs
