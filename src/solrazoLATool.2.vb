@@ -11,6 +11,7 @@ Partial Module solrazoLATool
     Sub prediction_form()
         If Globals.Application.ActiveSheet Is Nothing Then
             MsgBox("Please import data first", , "Import data first")
+            Exit Sub
         End If
 
         Dim check_gradeC As Boolean = False
@@ -104,6 +105,7 @@ Partial Module solrazoLATool
     Sub exportDFData()
         If Globals.Application.ActiveSheet Is Nothing Then
             MsgBox("Please import data first", , "Import data first")
+            Exit Sub
         End If
         Dim rowi As Integer
         Dim checkDF As Boolean = False

@@ -50,9 +50,9 @@ Partial Module solrazoLATool
             author_array(i_array, 6) = ""
             author_array(i_array, 7) = "=IF(Data_df_byauthor!S" & i_array + 2 & "=0,""""," & "Data_df_byauthor!S" & i_array + 2 & ")"
             author_array(i_array, 8) = "=IF(Data_df_byauthor!T" & i_array + 2 & "=0,""""," & "Data_df_byauthor!T" & i_array + 2 & ")"
-            ' Column J is blank when H on the same sheet row is blank, otherwise C10 minus H. That
-            ' row is i_array + 14 + top, so the first author row checks H17.
-            author_array(i_array, 9) = "=IF(H" & i_array + 14 + top & "="""",""""," & "$C$" & top + 7 & "-H" & i_array + 14 + top & ")"
+            ' Column J is blank when I (date of last post) on the same sheet row is blank, otherwise
+            ' C10 minus I. That row is i_array + 14 + top, so the first author row checks I17.
+            author_array(i_array, 9) = "=IF(I" & i_array + 14 + top & "="""",""""," & "$C$" & top + 7 & "-I" & i_array + 14 + top & ")"
             author_array(i_array, 10) = "=Data_df_byauthor!AH" & i_array + 2
             author_array(i_array, 11) = "=Data_df_byauthor!AI" & i_array + 2
         Next

@@ -199,6 +199,7 @@ trapp:
     Sub runGrades()
         If Application.ActiveSheet Is Nothing Then
             MsgBox("Please import data first", , "Import data first")
+            Exit Sub
         End If
 
         Dim gradescenter As Boolean = False

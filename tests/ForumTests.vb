@@ -33,6 +33,15 @@ Public Class ForumTests
                                     Rows("DiscussionForum", "A17:E22"))
                        ' Forum, posts (the instructor's included).
                        Assert.Equal({"Course forum|6", "Group A forum|2"}, Rows("DiscussionForum", "N17:O18"))
+                       ' Days since the last post (I), as of the last post day: s001 posted last on it, s002 a day before.
+                       Assert.Equal({"0", "1"}, Rows("DiscussionForum", "J17:J18"))
+                       ' One sparkline group each on G (posts a day) and F (average words a day), one line an author row.
+                       Dim report = Excel.Worksheets("DiscussionForum")
+                       For Each expected In {Tuple.Create("G17", "Data_df_byauthor!AK2:AM7"), Tuple.Create("F17", "Data_df_byauthor!AO2:AQ7")}
+                           Dim groups = report.Range(expected.Item1).SparklineGroups
+                           Assert.Equal(1, groups.Count)
+                           Assert.Equal(expected.Item2, groups(1).SourceData)
+                       Next
                    End Sub)
     End Sub
 

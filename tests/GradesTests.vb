@@ -29,6 +29,14 @@ Public Class GradesTests
     <Fact>
     Public Sub GradesBeforeAnImportAskForTheImport()
         OnUiThread(Sub()
+                       ' With no workbook open, Import grades, Export forum posts and Prediction each stop at the reminder.
+                       While Excel.ActiveWorkbook IsNot Nothing
+                           Excel.ActiveWorkbook.Close()
+                       End While
+                       For Each callback As Action In {Sub() Call New Ribbon().EDCLAToolButton2(Nothing), Sub() Call New Ribbon().EDCLAToolButton3_2(Nothing),
+                                                        Sub() Call New Ribbon().EDCLAToolButton4(Nothing)}
+                           Assert.Equal({"Import data first: Please import data first"}, Answering(callback))
+                       Next
                        Excel.Workbooks.Add()
                        Dim shown = Answering(Sub() Call New Ribbon().EDCLAToolButton2(Nothing))
                        Assert.Equal({"Import data first: Please import data first"}, shown)

@@ -62,6 +62,12 @@ Namespace Microsoft.Office.Interop.Excel
         xlSheetVeryHidden = 2
     End Enum
 
+    Public Enum XlSparkType
+        xlSparkLine = 1
+        xlSparkColumn = 2
+        xlSparkColumnStacked100 = 3
+    End Enum
+
     Public Enum XlUnderlineStyle
         xlUnderlineStyleSingle = 2
     End Enum
