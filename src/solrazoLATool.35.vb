@@ -11,10 +11,9 @@ Partial Module solrazoLATool
     Private Sub setStyle_Discussion(ByVal author_post As Integer, ByVal forum_post As Integer, ByVal str3 As String, ByVal str4 As String, ByVal top As Integer)
         ' A table with no rows would give a reversed range such as A17:L16, so it is left out.
         Dim tables As String() = {"", ""}
-        If author_post > 0 Then tables(0) = "A" & (14 + top) & ":L" & (14 + top + author_post - 1)
         If forum_post > 0 Then tables(1) = "N" & (14 + top) & ":R" & (14 + top + forum_post - 1)
-
         If author_post > 0 Then
+            tables(0) = "A" & (14 + top) & ":L" & (14 + top + author_post - 1)
             With Globals.Application.ActiveSheet
                 .Range("G" & (14 + top) & ":G" & (14 + top + author_post - 1)).SparklineGroups.Add(Type:=Microsoft.Office.Interop.Excel.XlSparkType.xlSparkLine, SourceData:="Data_df_byauthor!" & str3)
                 .Range("F" & (14 + top) & ":F" & (14 + top + author_post - 1)).SparklineGroups.Add(Type:=Microsoft.Office.Interop.Excel.XlSparkType.xlSparkLine, SourceData:="Data_df_byauthor!" & str4)
