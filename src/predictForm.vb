@@ -117,9 +117,9 @@ Public Class predictForm
                 Dim leftPos, topPos, rightPos, bottomPos As Integer
                 Dim xAxis, yAxis As Excel.Axis
 
-                ' A row is dropped when its dependent grade is empty or any chosen grade factor is
-                ' empty. Click factors are not checked here. valid holds 1 or 0 so that Sum gives
-                ' the count of rows kept.
+                ' A row is dropped when its student ID or dependent grade is empty or any chosen
+                ' grade factor is empty. Click factors are not checked here. valid holds 1 or 0 so
+                ' that Sum gives the count of rows kept.
                 For i As Integer = 0 To nStudents - 1
                     valid(i) = 1
                     If studentIDs(i + 1, 1) <> "" Then
@@ -143,6 +143,8 @@ Public Class predictForm
                                 End If
                             Next
                         End If
+                    Else
+                        valid(i) = 0
                     End If
                 Next
 
@@ -251,7 +253,7 @@ Public Class predictForm
                     Dim zeroFactors As String = ""
                     For idx = 1 To UBound(xArr, 2)
                         Dim colSum As Double = 0
-                        For j As Integer = 0 To UBound(xArr, 1) - 1
+                        For j As Integer = 0 To UBound(xArr, 1)
                             colSum = colSum + xArr(j, idx)
                         Next
                         If colSum = 0 Then
@@ -264,6 +266,14 @@ Public Class predictForm
                     Else
                         MsgBox(msg, MsgBoxStyle.OkOnly, "Reminder")
                     End If
+                    ' No model is built, so the two sheets added for it go again.
+                    unprotectwb()
+                    Globals.Application.DisplayAlerts = False
+                    Globals.Application.Worksheets("Predict (" & predNum & ")").Delete()
+                    Globals.Application.Worksheets("Data_Pred_" & predNum).Delete()
+                    Globals.Application.DisplayAlerts = True
+                    protectwb()
+                    Globals.Application.ScreenUpdating = True
                 Else
                     xtxInv = Globals.Application.WorksheetFunction.MInverse(xtx)
                     xty = Globals.Application.WorksheetFunction.MMult(Globals.Application.WorksheetFunction.Transpose(xArr), yArr)
@@ -322,6 +332,7 @@ Public Class predictForm
                             End If
                         Else
                             MsgBox("One of the factor contains too many 0.", MsgBoxStyle.OkOnly, "Reminder")
+                            Globals.Application.ScreenUpdating = True
                             Exit Sub
                         End If
                     Next
@@ -348,11 +359,11 @@ Public Class predictForm
                     End With
 
                     rowHeights = New Double() {21, 15, 32.25, 32.25}
-                    For rowIdx As Integer = 1 To UBound(rowHeights, 1)
+                    For rowIdx As Integer = 1 To UBound(rowHeights, 1) + 1
                         Globals.Application.ActiveSheet.cells(rowIdx, 1).RowHeight = rowHeights(rowIdx - 1)
                     Next
                     colWidths = New Double() {24.86, 41, 18.43, 14.71, 14.71, 14.71, 14.71, 8.43}
-                    For colIdx As Integer = 1 To UBound(colWidths, 1)
+                    For colIdx As Integer = 1 To UBound(colWidths, 1) + 1
                         Globals.Application.ActiveSheet.cells(1, colIdx).ColumnWidth = colWidths(colIdx - 1)
                     Next
 
@@ -569,11 +580,11 @@ Public Class predictForm
                         .FullSeriesCollection(2).XValues = "=Data_Pred_" & predNum & "!$E$2:$E$3"
                         .FullSeriesCollection(2).Values = "=Data_Pred_" & predNum & "!$F$2:$F$3"
                         .SeriesCollection.NewSeries()
-                        .FullSeriesCollection(3).Name = "=""""""Upper"""""""
+                        .FullSeriesCollection(3).Name = "=""Upper"""
                         .FullSeriesCollection(3).XValues = "=Data_Pred_" & predNum & "!$E$6:$E$7"
                         .FullSeriesCollection(3).Values = "=Data_Pred_" & predNum & "!$F$6:$F$7"
                         .SeriesCollection.NewSeries()
-                        .FullSeriesCollection(4).Name = "=""""""Lower"""""""
+                        .FullSeriesCollection(4).Name = "=""Lower"""
                         .FullSeriesCollection(4).XValues = "=Data_Pred_" & predNum & "!$E$10:$E$11"
                         .FullSeriesCollection(4).Values = "=Data_Pred_" & predNum & "!$F$10:$F$11"
                         .FullSeriesCollection(4).Select()
@@ -603,7 +614,7 @@ Public Class predictForm
 
                     With Globals.Application.Worksheets("Data_Pred_" & predNum)
                         .Range("H3:H" & (nFactors + 4 - 1)) = tStat
-                        .Range("H3").value = "test statistics"
+                        .Range("H2").value = "test statistics"
                         .Range("J2").Value = "Sigma (= SSE/(n-p-1))"
                         ' K2 holds the residual variance SSE / (n - p - 1). For example, SSE = 40,
                         ' n = 30 and p = 3 give about 1.54.

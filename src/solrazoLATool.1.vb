@@ -16,6 +16,7 @@ Partial Module solrazoLATool
         xmlDoc = CreateObject("MSXML2.DOMDocument")
         xmlDoc.async = False
         xmlDoc.validateOnParse = False
+        xmlDoc.resolveExternals = False
         xmlDoc.Load(str_path & "\imsmanifest.xml")
 
         objRootNode = xmlDoc.DocumentElement

@@ -20,14 +20,14 @@ Partial Module solrazoLATool
             End If
         Next
 
-        ' From here on, any runtime error jumps to the end and leaves the sub. This covers a
-        ' missing file, a line with fewer than 12 fields or an unparsable date. The Overview
-        ' period and the timing row are then not written.
+        ' From here on, any runtime error jumps to the end, which closes the file and passes the
+        ' error on to the caller. This covers a missing file, a line with fewer than 12 fields or
+        ' an unparsable date. The Overview period and the timing row are then not written.
         On Error GoTo nofile:
 
         Globals.Application.Worksheets("Data_userTable").Select()
-        Dim uid_pk_all As Object(,) = Globals.Application.ActiveSheet.Range("A2", "A" & numUser_UT + 1).value
-        Dim uid_all As Object(,) = Globals.Application.ActiveSheet.Range("B2", "B" & numUser_UT + 1).value
+        Dim uid_pk_all As Object(,) = rangeValueArray(Globals.Application.ActiveSheet.Range("A2", "A" & numUser_UT + 1))
+        Dim uid_all As Object(,) = rangeValueArray(Globals.Application.ActiveSheet.Range("B2", "B" & numUser_UT + 1))
 
         Globals.Application.Worksheets("Data_accTable").Select()
 
@@ -100,11 +100,12 @@ Partial Module solrazoLATool
         Dim sr As New StreamReader(comFilePath)
         Do
             aLine_c = sr.ReadLine()
-            ' ReadLine returns Nothing at end of file, which also equals "" here. So the first
-            ' blank line ends the import, and later lines are never read.
-            If aLine_c = "" Then
+            ' ReadLine returns Nothing at end of file, which ends the import; a blank line is
+            ' skipped.
+            If aLine_c Is Nothing Then
                 Exit Do
             End If
+            If aLine_c = "" Then Continue Do
             iii = iii + 1
             aLine_c = Replace(Replace(aLine_c, "<TRACKINGEVENT>", ""), "</TRACKINGEVENT>", "")
 
@@ -320,6 +321,7 @@ Partial Module solrazoLATool
                 End If
             End If
         Loop While aLine_c IsNot Nothing
+        sr.Close()
 
         With Globals.Application.Worksheets("Overview")
             .Cells(4, 2).Value = "=min(Data_accTable!J:J)"
@@ -369,6 +371,8 @@ Partial Module solrazoLATool
         ' This keeps the normal path out of the error label.
         Exit Sub
 nofile:
+        If sr IsNot Nothing Then sr.Close()
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
 End Module

@@ -32,8 +32,8 @@ Partial Module solrazoLATool
         Next
 
 
-' From here on, any runtime error jumps to ErrHandler and the step ends without writing the date
-' range or the run time.
+' From here on, any runtime error jumps to ErrHandler, which closes the file and passes the error on
+' to the caller; the date range and the run time are not written.
 On Error GoTo ErrHandler
 
         Globals.Application.Worksheets("Data_userTable").Select()
@@ -43,8 +43,8 @@ On Error GoTo ErrHandler
 
         ' The value of a multi-cell range is a 1-based two-dimensional array, so a matched user is
         ' read later as sortList_userPK(userNO, 1).
-        sortList_userPK = Globals.Application.ActiveSheet.Range("A2", "A" & (numUser_UT + 1)).value
-        sortList_userID = Globals.Application.ActiveSheet.Range("B2", "B" & (numUser_UT + 1)).value
+        sortList_userPK = rangeValueArray(Globals.Application.ActiveSheet.Range("A2", "A" & (numUser_UT + 1)))
+        sortList_userID = rangeValueArray(Globals.Application.ActiveSheet.Range("B2", "B" & (numUser_UT + 1)))
 
         '############################結構➊
         'sorTable是一個一維表格，作用是為dataTable的欄目標題
@@ -117,11 +117,12 @@ On Error GoTo ErrHandler
 
             strLine = sr.ReadLine()
 
-            ' At end of file ReadLine returns Nothing, which VB treats as equal to "", so reading
-            ' stops here. A blank line inside the file also stops reading.
-            If strLine = "" Then
+            ' At end of file ReadLine returns Nothing, so reading stops here. A blank line inside
+            ' the file is skipped.
+            If strLine Is Nothing Then
                 Exit Do
             End If
+            If strLine = "" Then Continue Do
 
             v_loopItem = v_loopItem + 1
             ' After the tags are removed, fields are split on "|+%=|". Field 11 is the timestamp,
@@ -350,6 +351,7 @@ On Error GoTo ErrHandler
             End If
 
         Loop Until strLine Is Nothing
+        sr.Close()
 
         'end 寫入excel
         'end 寫入excel
@@ -397,7 +399,8 @@ On Error GoTo ErrHandler
         Exit Sub
 
 ErrHandler:
-
+        If sr IsNot Nothing Then sr.Close()
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
 End Module

@@ -24,8 +24,8 @@ Partial Module solrazoLATool
 
         ' Value of a multi-cell range replaces the arrays above with 1-based two-dimensional
         ' arrays, so they are read as (row, 1) starting at 1.
-        outcome = Globals.Application.ActiveSheet.Range("C2", "C" & maxRowContentTable).value
-        topic = Globals.Application.ActiveSheet.Range("D2", "D" & maxRowContentTable).value
+        outcome = rangeValueArray(Globals.Application.ActiveSheet.Range("C2", "C" & maxRowContentTable))
+        topic = rangeValueArray(Globals.Application.ActiveSheet.Range("D2", "D" & maxRowContentTable))
 
         Dim countTemp% = 0
         Dim atoz%

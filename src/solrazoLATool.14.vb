@@ -26,8 +26,8 @@ Partial Module solrazoLATool
         Dim codes(0 To cNum - 2, 0 To 0) As Object
         ' Value of a multi-cell range returns a 1-based 2-D array in place of the declared one, so
         ' the loop below starts at 1.
-        codes = Globals.Application.ActiveSheet.Range("C2", "C" & cNum).value '''''column 1 to store codes of materials
-        contentCodes = Globals.Application.ActiveSheet.Range("D2", "D" & cNum).value '''''column 1 to store codes of materials
+        codes = rangeValueArray(Globals.Application.ActiveSheet.Range("C2", "C" & cNum)) '''''column 1 to store codes of materials
+        contentCodes = rangeValueArray(Globals.Application.ActiveSheet.Range("D2", "D" & cNum)) '''''column 1 to store codes of materials
 
         Dim cnt As Integer = 0 '''''number of new items
         '''''check columns of cells that have materials

@@ -49,7 +49,7 @@ Partial Module solrazoLATool
         ' Point 2 is row N3, "Never logged in", which is drawn grey.
         Application.ActiveChart.SeriesCollection(1).Explosion = 4 : Application.ActiveChart.SeriesCollection(1).Points(2).Select()
         With Application.Selection.Format.Fill
-            .ForeColor.RGB = Color.LightGray.ToArgb
+            .ForeColor.RGB = ColorTranslator.ToOle(Color.LightGray)
             .ForeColor.TintAndShade = 0
             .ForeColor.Brightness = -0.25
             .Transparency = 0

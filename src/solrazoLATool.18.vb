@@ -36,10 +36,12 @@ Partial Module solrazoLATool
         Dim lastRow As Integer = Globals.Application.WorksheetFunction.CountA(Globals.Application.ActiveSheet.Range("A:A"))
         Dim contentTable_user As Object(,)
         Dim contentTable_id As Object(,)
-        contentTable_user = Globals.Application.ActiveSheet.Range("C2:C" & lastRow).value
-        contentTable_id = Globals.Application.ActiveSheet.Range("A2:A" & lastRow).value
+        contentTable_user = rangeValueArray(Globals.Application.ActiveSheet.Range("C2:C" & lastRow))
+        contentTable_id = rangeValueArray(Globals.Application.ActiveSheet.Range("A2:A" & lastRow))
 
         For i = 1 To lastRow - 1
+            ' A content row whose code matches no header gets no count.
+            contentTable_id(i, 1) = ""
             For j = 1 To UBound(accTable_period_user, 2)
                 If accTable_period_user(1, j) = contentTable_user(i, 1) Then
                     Dim logCol As String = ColumnLetter(17 + j)

@@ -85,7 +85,7 @@ Partial Module solrazoLATool
                         .Modify(newtype:=ClassConstant.XlConditionValueTypes.xlConditionValueNumber, newvalue:=0)
                     End With
                     With .MaxPoint
-                        .Modify(newtype:=ClassConstant.XlConditionValueTypes.xlConditionValueFormula, newvalue:="=MAX(Overview!$G$29:$G$45)+0.5")
+                        .Modify(newtype:=ClassConstant.XlConditionValueTypes.xlConditionValueFormula, newvalue:="=MAX(Overview!$G$27:$G$43)+0.5")
                     End With
 
                 End With

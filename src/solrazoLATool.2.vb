@@ -134,10 +134,12 @@ Partial Module solrazoLATool
         Globals.Application.ScreenUpdating = False
         Dim initalfilename As String
         Dim outputfn As Object
+        Dim newBook As Object = Nothing
         On Error GoTo ErrorHandler
         initalfilename = "Discussion forum data.xlsx"
-        outputfn = Globals.Application.GetSaveAsFilename(InitialFileName:=initalfilename, FileFilter:="Excel Files (*.xlsx), *.xlsx)", Title:="Enter your file name")
+        outputfn = Globals.Application.GetSaveAsFilename(InitialFileName:=initalfilename, FileFilter:="Excel Files (*.xlsx), *.xlsx", Title:="Enter your file name")
         If Len(outputfn) = 2 Then
+            Globals.Application.ScreenUpdating = True
             Exit Sub
         End If
         unprotectwb()
@@ -154,6 +156,7 @@ Partial Module solrazoLATool
 
             Dim myArray As Object(,) = Globals.Application.Selection.value 'get the data with specific range and copy into an array, automatically define the array
             Globals.Application.Workbooks().Add()
+            newBook = Globals.Application.ActiveWorkbook
             ' Eleven columns, D to N, land in A to K.
             Globals.Application.ActiveSheet.Range("A1:K" & rowi + 1).Value = myArray
             Dim ww As String = outputfn
@@ -163,6 +166,7 @@ Partial Module solrazoLATool
                 .SaveAs(ww, FileFormat:=51)
                 .Close(SaveChanges:=False)
             End With
+            newBook = Nothing
             MsgBox("The posts from discusson forum have been exported successfully.", , "DF report")
         End If
         Globals.Application.Worksheets("DiscussionForum").Select()
@@ -171,10 +175,11 @@ Partial Module solrazoLATool
         Globals.Application.ScreenUpdating = True
         Exit Sub
 
-' On any error, sheets are hidden again, protection is restored, and screen updating is turned
-' back on.
+' On any error, a new export workbook is closed unsaved, sheets are hidden again, protection is
+' restored, and screen updating is turned back on.
 ErrorHandler:
         MsgBox("Error occured.")
+        If newBook IsNot Nothing Then newBook.Close(SaveChanges:=False)
         step_1_5_1_hideworksheets()
         protectwb()
         Globals.Application.ScreenUpdating = True

@@ -7,8 +7,8 @@ Partial Module solrazoLATool
         numUser_UT = Globals.Application.WorksheetFunction.CountA(Globals.Application.Worksheets("Data_userTable").Range("A:A")) - 1
         ' Range.Value arrays are 1-based, which matches the 1-based position used to index
         ' userName.
-        Dim userName As Object(,) = Globals.Application.Worksheets("Data_userTable").Range("A2", "A" & numUser_UT + 1).value
-        Dim userID As Object(,) = Globals.Application.Worksheets("Data_userTable").Range("E2", "E" & numUser_UT + 1).value
+        Dim userName As Object(,) = rangeValueArray(Globals.Application.Worksheets("Data_userTable").Range("A2", "A" & numUser_UT + 1))
+        Dim userID As Object(,) = rangeValueArray(Globals.Application.Worksheets("Data_userTable").Range("E2", "E" & numUser_UT + 1))
         Globals.Application.Worksheets("Data_grades").Select()
 
         Globals.Application.ActiveSheet.Range("A1:J1").value = {"Grade Title", "Student Name", "Grade", "Score", "Possible grades", "Aggregation", "Datetime(attempt)", "Status", "Exempt", "Override"}
@@ -135,6 +135,9 @@ Partial Module solrazoLATool
                             If outcomeNode.ChildNodes.Item(ck).BaseName = "ATTEMPTS" And outcomeNode.ChildNodes.Item(ck).ChildNodes.Length >= 1 Then
                                 For Each attemptNode In outcomeNode.ChildNodes.Item(ck).ChildNodes
                                     If attemptNode.BaseName = "ATTEMPT" Then
+                                        ' A field this attempt lacks stays empty rather than
+                                        ' keeping an earlier attempt's value.
+                                        score = "" : grade = "" : status = "" : exempt = ""
                                         ' Move to next layer (ATTEMPT->SCORE)
                                         For Each attemptField In attemptNode.ChildNodes
                                             If attemptField.BaseName = "SCORE" Then score = attemptField.Attributes.Item(0).Value
@@ -228,7 +231,7 @@ Partial Module solrazoLATool
         ' count.
         LastRow1 = LastRow1 - 1
         xmlDoc = Nothing
-        If LastRow1 > 1 Then
+        If LastRow1 > 0 Then
             Dim LastRow1VBA As Integer = 0
             Dim pwerArray(9, 0) As Object
             For count = 0 To LastRow1 - 1 Step 1
@@ -244,10 +247,10 @@ Partial Module solrazoLATool
             Next
             ' Columns A:J get only the kept rows, while U:AD below get every collected row,
             ' pending ones included.
-            Globals.Application.ActiveSheet.range("A2:J" & LastRow1VBA + 1).value = Globals.Application.WorksheetFunction.Transpose(pwerArray)
+            If LastRow1VBA > 0 Then Globals.Application.ActiveSheet.range("A2:J" & LastRow1VBA + 1).value = Globals.Application.WorksheetFunction.Transpose(pwerArray)
             Globals.Application.ActiveSheet.range("U2:AD" & LastRow1 + 1).value = Globals.Application.WorksheetFunction.Transpose(gradeArray)
             Globals.Application.ActiveSheet.range("G:G").NumberFormat = "yyyy-mm-dd hh:mm:ss"
-            Globals.Application.ActiveSheet.range("A:A").NumberFormat = "yyyy-mm-dd hh:mm:ss"
+            Globals.Application.ActiveSheet.range("AA:AA").NumberFormat = "yyyy-mm-dd hh:mm:ss"
         End If
         With Globals.Application.Worksheets("Data_info")
             ' The log goes into the first row after the filled part of column A, which assumes

@@ -115,7 +115,7 @@ Partial Module solrazoLATool
         '='++++++++++++++++++++++++++++++++++++++
         'to out put the table for student grade analysis
         '08-08
-        Application.ActiveSheet.Range("L2:P" & (flag_data_q + 1)).value = Application.WorksheetFunction.Transpose(Data_q)
+        If flag_data_q > 0 Then Application.ActiveSheet.Range("L2:P" & (flag_data_q + 1)).value = Application.WorksheetFunction.Transpose(Data_q)
 
         'write the timing information on info_sheet.
         Dim infoSheetRef As Object = Application.Worksheets("Data_info")

@@ -25,8 +25,8 @@ Partial Module solrazoLATool
             ' The header row is subtracted, so this assumes column A has no blank cells between
             ' entries. For example, 31 filled cells give 30 users in rows 2 to 31.
             numUser_UT = Application.WorksheetFunction.CountA(.range("A:A")) - 1
-            v_DraftGrade = .Range("A2", "A" & numUser_UT + 1).value
-            v_GradeCenter = .Range("C2", "C" & numUser_UT + 1).value
+            v_DraftGrade = rangeValueArray(.Range("A2", "A" & numUser_UT + 1))
+            v_GradeCenter = rangeValueArray(.Range("C2", "C" & numUser_UT + 1))
         End With
 
         '3. Go to "NameFromBBmatching "
@@ -58,13 +58,14 @@ Partial Module solrazoLATool
             End If
         ElseIf Application.ActiveSheet.range("L2").value <> "" Then
             ' New Object(1, 1) has upper bound 1, so later UBound arithmetic treats each array as
-            ' holding one item at index (1, 1).
+            ' holding one item at index (1, 1). The one item name is also the one distinct name.
+            i_blankGradeColumn = 1
             v_NameFromBBmatching = New Object(1, 1) {}
             v_Blank = New Object(1, 1) {}
             v_UserIDFromBBmatching = New Object(1, 1) {}
             v_finalGradeFromBBmatching = New Object(1, 1) {}
             v_NameFromBBmatching(1, 1) = Application.ActiveSheet.range("L2").value
-            v_Blank(1, 1) = Application.ActiveSheet.range("S2").value
+            v_Blank(1, 1) = Application.ActiveSheet.range("L2").value
             v_UserIDFromBBmatching(1, 1) = Application.ActiveSheet.range("M2").value
             v_finalGradeFromBBmatching(1, 1) = Application.ActiveSheet.range("N2").value
 

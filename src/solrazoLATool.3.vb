@@ -120,12 +120,10 @@ Partial Module solrazoLATool
     ''' </summary>
     Private Function AddSheetIfMissing(ByVal Name As String) As Excel.Worksheet
         On Error Resume Next
-        AddSheetIfMissing = Application.ActiveSheet(Name)
+        AddSheetIfMissing = Application.Worksheets(Name)
         If AddSheetIfMissing Is Nothing Then
-            AddSheetIfMissing = Application.ActiveSheet.Add
+            AddSheetIfMissing = Application.Worksheets.Add
             AddSheetIfMissing.Name = Name
-        Else
-            AddSheetIfMissing.Delete()
         End If
 
     End Function
@@ -195,6 +193,17 @@ Partial Module solrazoLATool
         Next
         returnPositionArray1 = 0
 
+    End Function
+
+    ''' <summary>
+    ''' The values of a range as a 1-based 2-D array. A one-cell range's Value is a scalar, so it is
+    ''' put into a 1-based 1x1 array by hand.
+    ''' </summary>
+    Private Function rangeValueArray(ByVal rng As Object) As Object(,)
+        If rng.Count > 1 Then Return rng.Value
+        Dim arr As Object(,) = Array.CreateInstance(GetType(Object), {1, 1}, {1, 1})
+        arr(1, 1) = rng.Value
+        Return arr
     End Function
 
     ''' <summary>

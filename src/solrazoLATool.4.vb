@@ -67,7 +67,7 @@ Partial Module solrazoLATool
             colLetter1 = ColumnLetter(colUsemin - 1 + it)
             ' Rows span rowStart to rowStart - 1 + numUser_UT, e.g. 30 users gives rows 5 to 34.
             Application.ActiveSheet.Range(colLetter1 + CStr(rowStart) + ":" + colLetter1 + CStr(rowStart - 1 + numUser_UT)).Select()
-            Application.ActiveCell.FormatConditions.Delete()
+            Application.Selection.FormatConditions.Delete()
             Application.Selection.FormatConditions.AddIconSetCondition()
             ' Moving the new rule to first priority is what lets FormatConditions(1) below address
             ' it rather than an older rule.

@@ -13,6 +13,7 @@ Partial Module solrazoLATool
         xmlDoc = CreateObject("MSXML2.DOMDocument")
         xmlDoc.async = False
         xmlDoc.validateOnParse = False
+        xmlDoc.resolveExternals = False
         xmlDoc.Load(str_path & "\imsmanifest.xml")
 
         objRootNode = xmlDoc.DocumentElement
@@ -71,6 +72,7 @@ Partial Module solrazoLATool
 
                         xmlDoc1.async = False
                         xmlDoc1.validateOnParse = False
+                        xmlDoc1.resolveExternals = False
                         xmlDoc1.Load(str_path & "\" & item & ".dat")
                         objRootNode1 = xmlDoc1.DocumentElement
                         Globals.Application.ActiveSheet.Cells(int_position + 2, 3).Value = objRootNode1.Attributes.Item(0).Value 'Content ID

@@ -153,7 +153,7 @@ Partial Module solrazoLATool
                     {{"Total time used"}, {"Starting time"}, {"Ending time"}}
 
                     .Range("B" & usedrow_TimeStamp + 1 & ":B" & usedrow_TimeStamp + 3).Value = New String(,) _
-                    {{duration.ToString("hh\:mm\:ss")}, {starttime.ToString("yyyy-MM-dd hh\:mm\:ss")}, {endtime.ToString("yyyy-MM-dd hh\:mm\:ss")}}
+                    {{duration.ToString("hh\:mm\:ss")}, {starttime.ToString("yyyy-MM-dd HH\:mm\:ss")}, {endtime.ToString("yyyy-MM-dd HH\:mm\:ss")}}
                 End With
             End If
         End If

@@ -167,8 +167,8 @@ Partial Module solrazoLATool
                             {"Ending time"}}
                         .Range("B" & rowCount + 1 & ":B" & rowCount + 3).Value = {
                             {TOUsed.ToString("hh\:mm\:ss")},
-                            {puauStartTime.ToString("yyyy-MM-dd hh\:mm\:ss")},
-                            {puauEndTime.ToString("yyyy-MM-dd hh\:mm\:ss")}}
+                            {puauStartTime.ToString("yyyy-MM-dd HH\:mm\:ss")},
+                            {puauEndTime.ToString("yyyy-MM-dd HH\:mm\:ss")}}
                     End With
                 Else
                     ' DisplayAlerts is switched off so Excel's delete confirmation does not stop
@@ -277,8 +277,8 @@ trapp:
                 {"Ending time"}}
             .Range("B" & rowCount + 1 & ":B" & rowCount + 3).Value = {
                 {TOUsed.ToString("hh\:mm\:ss")},
-                {puauStartTime.ToString("yyyy-MM-dd hh\:mm\:ss")},
-                {puauEndTime.ToString("yyyy-MM-dd hh\:mm\:ss")}}
+                {puauStartTime.ToString("yyyy-MM-dd HH\:mm\:ss")},
+                {puauEndTime.ToString("yyyy-MM-dd HH\:mm\:ss")}}
         End With
     End Sub
 End Module

@@ -36,11 +36,11 @@ Partial Module solrazoLATool
         ' change the geometry
 
         hh = {21, 15, 45.75}
-        For t = 1 To UBound(hh)
+        For t = 1 To UBound(hh) + 1
             Application.ActiveSheet.cells(t, 1).RowHeight = hh(t - 1)
         Next
         ww = {15, 25, 25, 25, 25, 25, 25, 15, 15, 15, 25, 15, 8, 25, 15, 15, 15, 15, 15}
-        For t = 1 To UBound(ww)
+        For t = 1 To UBound(ww) + 1
             Application.ActiveSheet.cells(1, t).ColumnWidth = ww(t - 1)
         Next
         ' writing word

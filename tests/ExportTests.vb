@@ -7,6 +7,10 @@ Public Class ExportTests
     Public Sub ExportSavesThePostsToAWorkbook()
         OnUiThread(Sub()
                        ForumTests.ForumReport()
+                       ' A cancelled dialog saves nothing and leaves the screen updating.
+                       Excel.SaveAsFilenameAnswer = False
+                       Assert.Empty(Answering(Sub() Call New Ribbon().EDCLAToolButton3_2(Nothing)))
+                       Assert.True(Excel.ScreenUpdating)
                        Dim target As String = Path.Combine(Path.GetTempPath(), "posts-" & Guid.NewGuid().ToString("N") & ".xlsx")
                        Excel.SaveAsFilenameAnswer = target
                        Dim shown = Answering(Sub() Call New Ribbon().EDCLAToolButton3_2(Nothing))

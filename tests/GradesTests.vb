@@ -1,3 +1,4 @@
+Imports System.Text.RegularExpressions
 Imports LAtool2_3
 
 Public Class GradesTests
@@ -23,6 +24,28 @@ Public Class GradesTests
                        Next
                        Dim correlation = Excel.Worksheets("Correlation").Range("B5").Value
                        Assert.InRange(CDbl(correlation), -1.0, 1.0)
+                   End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ACourseOfOneStudentOneDocumentAndOneGradeIsImportedWithItsGrade()
+        OnUiThread(Sub()
+                       ' Only s001 (and the instructor), Week 1 notes, and s001's later Quiz 1 attempt.
+                       Dim shown = ImportTests.Import(edit:=Function(name, text)
+                                                                Select Case name
+                                                                    Case "res00001.dat" : Return Regex.Replace(text, "<USER id=""_[456]_1"">.*\n", "")
+                                                                    Case "res00002.dat" : Return Regex.Replace(text, "<COURSEMEMBERSHIP id=""_10[345]_1"">.*\n", "")
+                                                                    Case "imsmanifest.xml" : Return Regex.Replace(text, "<item identifier=""itm0000[23]"".*\n", "")
+                                                                    Case "res00006.dat"
+                                                                        text = Regex.Replace(text, "(?s)(</OUTCOMES></OUTCOMEDEFINITION>).*(</OUTCOMEDEFINITIONS>)", "$1$2")
+                                                                        Return Regex.Replace(Regex.Replace(text, "<OUTCOME id=""_[234]_1"">.*\n", ""), "<ATTEMPT id=""_1_1"">.*?</ATTEMPT>", "")
+                                                                End Select
+                                                                Return text
+                                                            End Function)
+                       Assert.StartsWith("Data extraction: The data extraction has been completed.", Assert.Single(shown))
+                       Assert.Empty(Answering(Sub() Call New Ribbon().EDCLAToolButton2(Nothing)))
+                       Dim grades = Excel.Worksheets("GradeCenter")
+                       Assert.Equal({"s001", "Quiz 1", 80.0}, {grades.Range("A4").Value, grades.Range("C3").Value, CDbl(grades.Range("C4").Value)})
                    End Sub)
     End Sub
 

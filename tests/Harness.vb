@@ -80,15 +80,22 @@ Friend Module Harness
         Return seen
     End Function
 
-    ''' <summary>The sample course archive zipped afresh into a temporary folder; the path as Excel gives it.</summary>
-    Public Function SampleArchive(Optional leaveOut As String = Nothing) As String
+    ''' <summary>
+    ''' The sample course archive zipped afresh into a temporary folder; the path as Excel gives it.
+    ''' edit, if given, turns each file's name and text into the text zipped.
+    ''' </summary>
+    Public Function SampleArchive(Optional leaveOut As String = Nothing, Optional edit As Func(Of String, String, String) = Nothing) As String
         Dim source As String = Path.Combine(Path.GetDirectoryName(GetType(Harness).Assembly.Location), "data", "archive")
         Dim dir As String = Path.Combine(Path.GetTempPath(), "latool-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
         Dim zip As String = Path.Combine(dir, "course.zip")
         Using archive = ZipFile.Open(zip, ZipArchiveMode.Create)
             For Each file In Directory.GetFiles(source)
-                If Path.GetFileName(file) <> leaveOut Then archive.CreateEntryFromFile(file, Path.GetFileName(file))
+                Dim name As String = Path.GetFileName(file)
+                If name = leaveOut Then Continue For
+                Using writer As New StreamWriter(archive.CreateEntry(name).Open())
+                    writer.Write(If(edit Is Nothing, IO.File.ReadAllText(file), edit(name, IO.File.ReadAllText(file))))
+                End Using
             Next
         End Using
         Return zip.Replace("/", "\")

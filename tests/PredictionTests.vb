@@ -69,6 +69,21 @@ Public Class PredictionTests
     End Sub
 
     <Fact>
+    Public Sub PredictionOnAFactorThatIsAllZeroNamesItAndLeavesNoSheets()
+        OnUiThread(Sub()
+                       Dim form = OpenForm()
+                       Control(Of ListBox)(form, "ListBox_dv").SelectedIndex = 0
+                       Control(Of ListBox)(form, "ListBox_IV1").SetSelected(9, True)
+                       Control(Of Button)(form, "btn_add_iv1").PerformClick()
+                       Dim shown = Answering(Sub() Control(Of Button)(form, "btn_runprediction").PerformClick())
+                       Assert.StartsWith("Reminder: The following selected factor(s) may need to be removed:" & vbCrLf & "- 1_10: Journals", Assert.Single(shown))
+                       Assert.DoesNotContain("Predict (1)", ImportTests.SheetNames())
+                       Assert.DoesNotContain("Data_Pred_1", ImportTests.SheetNames())
+                       Assert.True(Excel.ScreenUpdating)
+                   End Sub)
+    End Sub
+
+    <Fact>
     Public Sub PredictionWithoutADependentVariableRemindsToChooseOne()
         OnUiThread(Sub()
                        Dim form = OpenForm()

@@ -190,10 +190,7 @@ Namespace Microsoft.Office.Interop.Excel
             Dim parts As String() = text.Split(","c)
             Dim pairs As New List(Of String)
             For i As Integer = 0 To parts.Length - 2 Step 2
-                Dim pattern As String = parts(i + 1).Trim()
-                ' A stray ")" after the pattern ("*.xlsx)") is not part of it.
-                If pattern.EndsWith(")") AndAlso Not pattern.Contains("(") Then pattern = pattern.TrimEnd(")"c)
-                pairs.Add(parts(i).Trim() & "|" & pattern)
+                pairs.Add(parts(i).Trim() & "|" & parts(i + 1).Trim())
             Next
             If pairs.Count = 0 Then Return "All Files (*.*)|*.*"
             Return String.Join("|", pairs)
