@@ -93,8 +93,9 @@ Friend Module Harness
             For Each file In Directory.GetFiles(source)
                 Dim name As String = Path.GetFileName(file)
                 If name = leaveOut Then Continue For
+                Dim text As String = IO.File.ReadAllText(file)
                 Using writer As New StreamWriter(archive.CreateEntry(name).Open())
-                    writer.Write(If(edit Is Nothing, IO.File.ReadAllText(file), edit(name, IO.File.ReadAllText(file))))
+                    writer.Write(If(edit Is Nothing, text, edit(name, text)))
                 End Using
             Next
         End Using
