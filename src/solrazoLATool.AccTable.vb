@@ -95,7 +95,7 @@ Partial Module solrazoLATool
         Dim position_groupId As Integer = returnPositionArray(col_header, "group id")
         Dim position_handle As Integer = returnPositionArray(col_header, "internal handle")
 
-        tempstr1 = frm.Label1.Text
+        progressBaseText = frm.Label1.Text
 
         Dim sr As New StreamReader(comFilePath)
         Do

@@ -93,7 +93,7 @@ On Error GoTo ErrHandler
 
 
 
-        tempstr1 = frm.Label1.Text
+        progressBaseText = frm.Label1.Text
 
 
         Dim sr As StreamReader = New StreamReader(v_accessType)

@@ -47,7 +47,7 @@ Partial Module solrazoLATool
         Dim p1 As String = ""
         ' The label's base text is saved so the progress dots can be appended to it without piling
         ' up.
-        tempstr1 = frm.Label1.Text
+        progressBaseText = frm.Label1.Text
         Dim count1 As Integer = 0
         ' Any failure from here on shows the message and skips the run-time log.
         On Error GoTo ERR_:
@@ -223,7 +223,7 @@ Partial Module solrazoLATool
                     Case Is = 9
                         p1 = "........."
                 End Select
-                frm.Label1.Text = tempstr1 & p1
+                frm.Label1.Text = progressBaseText & p1
                 frm.update()
             Next
         Next

@@ -9,8 +9,7 @@ Partial Module solrazoLATool
     ''' </summary>
     Dim frm As progressBox = New progressBox
     Dim zipName As String = ""
-    Dim tempstr As String
-    Dim tempstr1 As String
+    Dim progressBaseText As String
     '===========================================================STARTING
     ' ==========================================================STEP 1: Import data
     Sub importData()
@@ -95,7 +94,7 @@ Partial Module solrazoLATool
                     '2.1) Exporting data from peopleSoft
                     frm.Label1.Text = frm.Label1.Text & " - Done" & vbCrLf & "Exporting data"
                     ' Keeps the progress text as it stood at the start of this phase.
-                    tempstr1 = frm.Label1.Text
+                    progressBaseText = frm.Label1.Text
                     step_1_2_1_userTable()
 
                     '2.2) Exporting data from course members file
@@ -113,7 +112,7 @@ Partial Module solrazoLATool
                     '3) Processing data
                     '3.1) Create usage table columns in content table
                     frm.Label1.Text = frm.Label1.Text & " - Done" & vbCrLf & "Processing data"
-                    tempstr1 = frm.Label1.Text
+                    progressBaseText = frm.Label1.Text
                     step_1_3_2_contentTable_usageTable()
 
                     '3.2) Extracting login 
@@ -122,7 +121,7 @@ Partial Module solrazoLATool
                     'III Printing charts and table
                     '1) Printing course login time
                     frm.Label1.Text = frm.Label1.Text & " - Done" & vbCrLf & "Printing charts and tables"
-                    tempstr1 = frm.Label1.Text
+                    progressBaseText = frm.Label1.Text
                     step_1_4_1_printCourseLogin()
 
                     '2) Printing indicators of Course Activities, Assessment and Interactivity
