@@ -44,7 +44,7 @@ Partial Module solrazoLATool
         Application.ScreenUpdating = False
 
         'Reset the start time and end time
-        Dim puauStartTime As DateTime = DateTime.Now
+        Dim startTime As DateTime = DateTime.Now
 
         'Open the form of process bar in which the activities are listed
         frm.Show()
@@ -140,17 +140,17 @@ Partial Module solrazoLATool
                     Application.Worksheets("Overview").select()
                     Application.ActiveSheet.range("A2").select()
 
-                    'Reset the end time after completing the puau
-                    Dim puauEndTime As DateTime = DateTime.Now
+                    'Reset the end time after completing the import
+                    Dim endTime As DateTime = DateTime.Now
 
                     'Calculate the duration 
-                    Dim TOUsed As TimeSpan = puauEndTime - puauStartTime
+                    Dim timeUsed As TimeSpan = endTime - startTime
                     ' The workbook is protected only after every sheet has been written. runGrades
                     ' unprotects it again before adding its own sheets.
                     protectwb()
                     frm.Label1.Text = frm.Label1.Text & " - Done"
                     MsgBox("The data extraction has been completed. " & vbCrLf &
-                           "Processing time: " & TOUsed.ToString("hh\:mm\:ss") & "s.", ,
+                           "Processing time: " & timeUsed.ToString("hh\:mm\:ss") & "s.", ,
                            "Data extraction")
 
                     With Application.Worksheets("Data_info")
@@ -165,9 +165,9 @@ Partial Module solrazoLATool
                             {"Starting time"},
                             {"Ending time"}}
                         .Range("B" & rowCount + 1 & ":B" & rowCount + 3).Value = {
-                            {TOUsed.ToString("hh\:mm\:ss")},
-                            {puauStartTime.ToString("yyyy-MM-dd HH\:mm\:ss")},
-                            {puauEndTime.ToString("yyyy-MM-dd HH\:mm\:ss")}}
+                            {timeUsed.ToString("hh\:mm\:ss")},
+                            {startTime.ToString("yyyy-MM-dd HH\:mm\:ss")},
+                            {endTime.ToString("yyyy-MM-dd HH\:mm\:ss")}}
                     End With
                 Else
                     ' DisplayAlerts is switched off so Excel's delete confirmation does not stop
@@ -229,7 +229,7 @@ trapp:
         Application.ScreenUpdating = False
 
         'Reset the start time and end time
-        Dim puauStartTime As DateTime = DateTime.Now
+        Dim startTime As DateTime = DateTime.Now
 
         frm.Label1.Text = "Creating worksheets"
         frm.Show()
@@ -261,11 +261,11 @@ trapp:
         protectwb()
         frm.Hide()
 
-        'Reset the end time after completing the puau
-        Dim puauEndTime As DateTime = DateTime.Now
+        'Reset the end time after completing the grade import
+        Dim endTime As DateTime = DateTime.Now
 
         'Calculate the duration 
-        Dim TOUsed As TimeSpan = puauEndTime - puauStartTime
+        Dim timeUsed As TimeSpan = endTime - startTime
 
         Application.ScreenUpdating = True
         With Application.Worksheets("Data_info")
@@ -275,9 +275,9 @@ trapp:
                 {"Starting time"},
                 {"Ending time"}}
             .Range("B" & rowCount + 1 & ":B" & rowCount + 3).Value = {
-                {TOUsed.ToString("hh\:mm\:ss")},
-                {puauStartTime.ToString("yyyy-MM-dd HH\:mm\:ss")},
-                {puauEndTime.ToString("yyyy-MM-dd HH\:mm\:ss")}}
+                {timeUsed.ToString("hh\:mm\:ss")},
+                {startTime.ToString("yyyy-MM-dd HH\:mm\:ss")},
+                {endTime.ToString("yyyy-MM-dd HH\:mm\:ss")}}
         End With
     End Sub
 End Module
