@@ -14,8 +14,8 @@ Partial Module solrazoLATool
     ' ==========================================================STEP 1: Import data
     Sub importData()
         'Start macro 
-        Dim lc As Boolean = Application.UseSystemSeparators
-        ' The user's separator setting is saved in lc and every exit path below restores it,
+        Dim separatorSetting As Boolean = Application.UseSystemSeparators
+        ' The user's separator setting is saved here and every exit path below restores it,
         ' including the early exits and trapp.
         Application.UseSystemSeparators = False
         'I) PREPARATION WORK
@@ -34,7 +34,7 @@ Partial Module solrazoLATool
         Next
         If imported Then
             MsgBox("The LMS data has already imported. To analyise the data of another course, please open a new worksheet to import data.", , "Reminder")
-            Application.UseSystemSeparators = lc
+            Application.UseSystemSeparators = separatorSetting
             Exit Sub
         End If
 
@@ -66,7 +66,7 @@ Partial Module solrazoLATool
             Application.Worksheets("Data_info").Delete()
             Application.ScreenUpdating = True
             frm.Hide()
-            Application.UseSystemSeparators = lc
+            Application.UseSystemSeparators = separatorSetting
             Exit Sub
         Else
             ' Dir with the Directory attribute returns an empty string when the folder does not
@@ -75,7 +75,7 @@ Partial Module solrazoLATool
                 Application.Worksheets("Data_info").Delete()
                 Application.ScreenUpdating = True
                 frm.Hide()
-                Application.UseSystemSeparators = lc
+                Application.UseSystemSeparators = separatorSetting
                 Exit Sub
             Else
                 ' The archive is accepted only if imsmanifest.xml sits at the top of the unzipped
@@ -181,7 +181,7 @@ Partial Module solrazoLATool
         End If
         Application.ScreenUpdating = True
         frm.Hide()
-        Application.UseSystemSeparators = lc
+        Application.UseSystemSeparators = separatorSetting
         Exit Sub
 ' After an error the progress form is not hidden here, and the partly built sheets stay in the
 ' workbook.
@@ -190,7 +190,7 @@ trapp:
         step_1_5_1_hideworksheets()
         protectwb()
         Application.ScreenUpdating = True
-        Application.UseSystemSeparators = lc
+        Application.UseSystemSeparators = separatorSetting
         Exit Sub
 
     End Sub
