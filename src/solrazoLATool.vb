@@ -8,7 +8,7 @@ Partial Module solrazoLATool
     Sub runDFData()
         'check if the entire sheet has been imported or not.
         If Globals.Application.ActiveSheet Is Nothing Then
-            MsgBox("Please import data first", 0, "Import data first")
+            MsgBox("Please import data first", vbOKOnly, "Import data first")
             Exit Sub
         End If
 
@@ -27,13 +27,13 @@ Partial Module solrazoLATool
         Next
 
         If complete_data = False Then
-            MsgBox("Please import data first", 0, "Import data first")
+            MsgBox("Please import data first", vbOKOnly, "Import data first")
         Else
             'Run DF if it's not already
             If DF = True Then
                 ' An existing report is only selected, never rebuilt.
                 Globals.Application.Worksheets("DiscussionForum").select()
-                MsgBox("The discussion forum report has been generated.", 0, "DF report")
+                MsgBox("The discussion forum report has been generated.", vbOKOnly, "DF report")
             Else
                 'The report needs to be generated
                 Globals.Application.ScreenUpdating = False 'Turning this off will prevent chart from automatically changing to workbook size.
