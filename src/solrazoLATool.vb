@@ -51,11 +51,11 @@ Partial Module solrazoLATool
 
                 'enable next page
                 Dim forum_group As String = ""
-                Dim forum_name As String = ""
+                Dim forum_groupMember As String = ""
                 Dim forum_avai As String = ""
                 Dim forum_conf As String = ""
 
-                Dim withdata As Object
+                Dim forum_boards As Object
                 Dim totalf As Integer = 0
                 ' CountA counts non-empty cells, so the loop only reaches every record if column E
                 ' has no blank rows above the last one.
@@ -63,11 +63,11 @@ Partial Module solrazoLATool
                 For row As Integer = 1 To usedrow_Datainfo
                     If Globals.Application.Worksheets("Data_info").range("E" & row).value = "course/x-bb-group" Then
                         ' When several rows carry the same type, the last one read wins. The same
-                        ' holds for the name, availability and conference ids.
+                        ' holds for the membership, availability and conference ids.
                         forum_group = Globals.Application.Worksheets("Data_info").range("F" & row).value 'This stores the id for group (enable next page button).
                     End If
                     If Globals.Application.Worksheets("Data_info").range("E" & row).value = "membership/x-bb-groupmembership" Then
-                        forum_name = Globals.Application.Worksheets("Data_info").range("F" & row).value
+                        forum_groupMember = Globals.Application.Worksheets("Data_info").range("F" & row).value
                     End If
                     If Globals.Application.Worksheets("Data_info").range("E" & row).value = "course/x-bb-availgrouptool" Then
                         forum_avai = Globals.Application.Worksheets("Data_info").range("F" & row).value
@@ -76,8 +76,8 @@ Partial Module solrazoLATool
                     If Globals.Application.Worksheets("Data_info").range("E" & row).value = "resource/x-bb-discussionboard" And Globals.Application.Worksheets("Data_info").range("G" & row).value = "-" Then
                         ' The array grows by one slot per matching row. For three matches it holds
                         ' indices 0 to 2 and totalf ends at 3.
-                        ReDim Preserve withdata(totalf)
-                        withdata(totalf) = Globals.Application.Worksheets("Data_info").range("F" & row).value
+                        ReDim Preserve forum_boards(totalf)
+                        forum_boards(totalf) = Globals.Application.Worksheets("Data_info").range("F" & row).value
                         totalf += 1
                     End If
                     If Globals.Application.Worksheets("Data_info").range("E" & row).value = "resource/x-bb-conference" Then
@@ -85,30 +85,30 @@ Partial Module solrazoLATool
                     End If
                 Next
 
-                Dim course_ID As String = Globals.Application.Worksheets("Data_info").range("B2").value
+                Dim folderPath As String = Globals.Application.Worksheets("Data_info").range("B2").value
 
 
 
                 ' The group page needs all three ids, so it is built only when every one was
                 ' found.
-                If forum_group <> "" And forum_name <> "" And forum_avai <> "" Then
+                If forum_group <> "" And forum_groupMember <> "" And forum_avai <> "" Then
                     'This specifies it's the first page imported.
 
                     'create Group page
                     frm.Label1.Text = frm.Label1.Text & " - Done" & vbNewLine & "Extracting group information"
-                    Call step_3_2_1_Group(course_ID, forum_group, forum_name, forum_avai)
+                    Call step_3_2_1_Group(folderPath, forum_group, forum_groupMember, forum_avai)
 
                 End If
 
-                ' withdata is still Nothing when no discussion board row passed the filter, so the
+                ' forum_boards is Nothing when no discussion board row passed the filter, so the
                 ' whole post pipeline is skipped.
-                If Not withdata Is Nothing Then 'Discussion forum is present in the course
+                If Not forum_boards Is Nothing Then 'Discussion forum is present in the course
                     frm.Label1.Text = frm.Label1.Text & " - Done" & vbNewLine & "Extracting post data"
                     'extract discussion board
-                    Call step_3_2_2_DF_byforum(course_ID, forum_conf, withdata)
+                    Call step_3_2_2_DF_byforum(folderPath, forum_conf, forum_boards)
 
                     'extract data into DF_bypost page
-                    Call step_3_2_3_DF_bypost(course_ID, withdata)
+                    Call step_3_2_3_DF_bypost(folderPath, forum_boards)
 
                     'create conclusion sheet
                     frm.Label1.Text = frm.Label1.Text & " - Done" & vbNewLine & "Summarising the data"
