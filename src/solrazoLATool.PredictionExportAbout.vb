@@ -132,12 +132,10 @@ Partial Module solrazoLATool
             Exit Sub
         End If
         Globals.Application.ScreenUpdating = False
-        Dim initalfilename As String
         Dim outputfn As Object
         Dim newBook As Object = Nothing
         On Error GoTo ErrorHandler
-        initalfilename = "Discussion forum data.xlsx"
-        outputfn = Globals.Application.GetSaveAsFilename(InitialFileName:=initalfilename, FileFilter:="Excel Files (*.xlsx), *.xlsx", Title:="Enter your file name")
+        outputfn = Globals.Application.GetSaveAsFilename(InitialFileName:="Discussion forum data.xlsx", FileFilter:="Excel Files (*.xlsx), *.xlsx", Title:="Enter your file name")
         If Len(outputfn) = 2 Then
             Globals.Application.ScreenUpdating = True
             Exit Sub
@@ -159,11 +157,10 @@ Partial Module solrazoLATool
             newBook = Globals.Application.ActiveWorkbook
             ' Eleven columns, D to N, land in A to K.
             Globals.Application.ActiveSheet.Range("A1:K" & rowi + 1).Value = myArray
-            Dim ww As String = outputfn
 
             With Globals.Application.ActiveWorkbook
                 ' 51 is the .xlsx workbook format.
-                .SaveAs(ww, FileFormat:=51)
+                .SaveAs(outputfn, FileFormat:=51)
                 .Close(SaveChanges:=False)
             End With
             newBook = Nothing
