@@ -159,8 +159,7 @@ Partial Module solrazoLATool
             Globals.Application.ActiveSheet.Range("A1:K" & rowi + 1).Value = myArray
 
             With Globals.Application.ActiveWorkbook
-                ' 51 is the .xlsx workbook format.
-                .SaveAs(outputfn, FileFormat:=51)
+                .SaveAs(outputfn, FileFormat:=XlFileFormat.xlOpenXMLWorkbook)
                 .Close(SaveChanges:=False)
             End With
             newBook = Nothing
