@@ -463,10 +463,10 @@ err_handler:
     ''' earlier post is not found or does not come before the current one.
     ''' </summary>
     Private Function fun_countPreviousMsgCase(ByVal wholeXML As String, ByVal currentPostID As String, ByVal previousPostID As String) As Integer
-        Dim postion1 As Integer = InStr(wholeXML, "<MSG id=" & """_" & previousPostID & "_1" & """" & ">")
-        Dim postion2 As Integer = InStr(wholeXML, "<MSG id=" & """_" & currentPostID & "_1" & """" & ">")
-        If postion2 - postion1 > 0 And postion1 <> 0 Then
-            Dim temp_msg As String = Mid(wholeXML, postion1, postion2 - postion1)
+        Dim previousPosition As Integer = InStr(wholeXML, "<MSG id=" & """_" & previousPostID & "_1" & """" & ">")
+        Dim currentPosition As Integer = InStr(wholeXML, "<MSG id=" & """_" & currentPostID & "_1" & """" & ">")
+        If currentPosition - previousPosition > 0 And previousPosition <> 0 Then
+            Dim temp_msg As String = Mid(wholeXML, previousPosition, currentPosition - previousPosition)
             ' Each "</MSG>" is 6 characters, so the length lost by removing them, divided by 6, is
             ' the number of closings. For example, two closings shorten the text by 12, giving 2.
             Dim layer As Integer = (Len(temp_msg) - Len(Replace(temp_msg, "</MSG>", ""))) / 6
