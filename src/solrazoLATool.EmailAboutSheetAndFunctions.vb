@@ -496,10 +496,10 @@ err_handler:
     ''' </summary>
     Private Function fun_countPreviousMsg(ByVal wholeXML As String, ByVal arrayDF As Object(,), ByVal i_current As Integer) As Integer
         Dim i_previous As Integer
-        Dim Bool As Boolean
-        Bool = True
+        Dim searching As Boolean
+        searching = True
         i_previous = 1
-        While (Bool)
+        While (searching)
 
             If i_current >= i_previous Then
                 ' i_current - i_previous can reach 0, so column 0 of arrayDF is included in the
@@ -507,14 +507,14 @@ err_handler:
                 Dim returnVal As Integer = fun_countPreviousMsgCase(wholeXML, arrayDF(5, i_current), arrayDF(5, i_current - i_previous))
                 If returnVal < i_previous Then
                     fun_countPreviousMsg = returnVal
-                    Bool = False
+                    searching = False
                 Else
-                    Bool = True
+                    searching = True
                     i_previous = i_previous + 1
                 End If
             Else
                 fun_countPreviousMsg = 0
-                Bool = False
+                searching = False
             End If
         End While
     End Function
