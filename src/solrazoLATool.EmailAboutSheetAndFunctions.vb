@@ -284,8 +284,7 @@ Partial Module solrazoLATool
         Return arr_result
 ' Shows the time value of the column that failed. The function then returns Nothing.
 err_handler:
-        Dim a As Object = source(6, i_counter)
-        MsgBox(a)
+        MsgBox(source(6, i_counter))
     End Function
     ''' <summary>
     ''' Same rules as grade_last, but it keeps the highest grade. The grade is a Double, so no match
