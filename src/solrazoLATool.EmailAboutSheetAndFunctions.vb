@@ -446,7 +446,7 @@ err_handler:
             Case Is = "First"
                 temp_arr = grade_first(source, result, i)
             Case Is = "Average"
-                temp_arr(0) = "=averageifs(D:D,A:A,L" & CStr(i + 2) & ",B:B,M" & CStr(i + 2) & ",H:H,""Completed"",I:I,""FALSE"")"
+                temp_arr(0) = "=averageifs(D:D,A:A,L" & i + 2 & ",B:B,M" & i + 2 & ",H:H,""Completed"",I:I,""FALSE"")"
                 temp_arr(1) = ""
             Case Else
                 temp_arr(0) = ""
