@@ -20,37 +20,37 @@ Partial Module solrazoLATool
         Application.ActiveWorkbook.Worksheets.Add(, Application.ActiveWorkbook.Worksheets(Application.ActiveWorkbook.Worksheets.Count)).Name = "Data_info"
 
         On Error GoTo problem
-        Dim strScadaZip As Object
-        strScadaZip = Application.GetOpenFilename(FileFilter:="Zip Files (*.zip), *.zip")
+        Dim zipPath As Object
+        zipPath = Application.GetOpenFilename(FileFilter:="Zip Files (*.zip), *.zip")
 
         ' GetOpenFilename returns the Boolean False on cancel, so its text "False" means no file
         ' was chosen.
-        If strScadaZip.ToString = "False" Then Exit Sub
+        If zipPath.ToString = "False" Then Exit Sub
 
         Dim delim As Integer
         ' This counts the backslashes. For "C:\data\log.zip" it gives 2, so Split index 2 below is
         ' "log.zip".
-        delim = Len(strScadaZip) - Len(Replace(CStr(strScadaZip), "\", ""))
+        delim = Len(zipPath) - Len(Replace(CStr(zipPath), "\", ""))
 
         Dim extsn As String
-        extsn = Right(strScadaZip, 4)
+        extsn = Right(zipPath, 4)
         If delim <= 0 Or LCase(extsn) <> ".zip" Then
             MsgBox("Error: Incorrect zip path.", Title:="Invalid zip")
             Exit Sub
         End If
-        zipName = Split(strScadaZip, "\")(delim)
+        zipName = Split(zipPath, "\")(delim)
         zipName = Left(zipName, Len(zipName) - 4)
-        Dim strScadaFold As String
+        Dim folderPath As String
         ' The target folder is the zip path without ".zip": "C:\data\log.zip" unpacks to
         ' "C:\data\log".
-        strScadaFold = Left(strScadaZip, Len(strScadaZip) - 4)
+        folderPath = Left(zipPath, Len(zipPath) - 4)
 
         ' An existing folder counts as already unzipped, so only the info rows are written.
-        If Dir(strScadaFold, vbDirectory) <> "" Then
+        If Dir(folderPath, vbDirectory) <> "" Then
             frm.Label1.Text = frm.Label1.Text & " - The zip has already been unzipped."
 
             With Application.Worksheets("Data_info")
-                .Range("A2:B2").Value = New String() {"Folder path", strScadaFold}
+                .Range("A2:B2").Value = New String() {"Folder path", folderPath}
                 Dim end_t As DateTime = Date.Now
                 Dim duration As TimeSpan
                 duration = end_t - strt_t
@@ -68,19 +68,19 @@ Partial Module solrazoLATool
         objShell = New Shell32.Shell
 
         ' The folder must exist before NameSpace is called for it.
-        MkDir(strScadaFold)
+        MkDir(folderPath)
 
         Dim objTarget As Shell32.Folder
-        objTarget = objShell.NameSpace(strScadaFold)
+        objTarget = objShell.NameSpace(folderPath)
 
         Dim objSource As Shell32.Folder
-        objSource = objShell.NameSpace(strScadaZip)
+        objSource = objShell.NameSpace(zipPath)
 
         ' Flag 4 hides the shell progress dialog during the copy.
         objTarget.CopyHere(objSource.Items, 4)
 
         With Application.Worksheets("Data_info")
-            .Range("A2:B2").Value = New String() {"Folder path", strScadaFold}
+            .Range("A2:B2").Value = New String() {"Folder path", folderPath}
             Dim end_t As DateTime = Date.Now
             Dim duration As New TimeSpan
             duration = end_t - strt_t
@@ -94,7 +94,7 @@ Partial Module solrazoLATool
 
         Exit Sub
 problem:
-        MsgBox("Problem occurred in unzipping the archive." & vbCrLf & "file path: " & strScadaFold & vbCrLf & "zip file: " & strScadaZip)
+        MsgBox("Problem occurred in unzipping the archive." & vbCrLf & "file path: " & folderPath & vbCrLf & "zip file: " & zipPath)
 
         MsgBox("Problem occurred in unzipping")
     End Sub
