@@ -30,7 +30,7 @@ Partial Module solrazoLATool
         Dim delim As Integer
         ' This counts the backslashes. For "C:\data\log.zip" it gives 2, so Split index 2 below is
         ' "log.zip".
-        delim = Len(zipPath) - Len(Replace(CStr(zipPath), "\", ""))
+        delim = Len(zipPath) - Len(Replace(zipPath, "\", ""))
 
         Dim extsn As String
         extsn = Right(zipPath, 4)
