@@ -22,14 +22,14 @@ Partial Module solrazoLATool
         '----------------------------------------------------------------
         'Add new worksheets
         '----------------------------------------------------------------
-        Dim objArray As Object() = {"Overview", "Stud_Usage", "Data_userTable", "Data_accTable", "Data_courseMember", "Data_contentTable", "Data_Login"}
+        Dim sheetNames As Object() = {"Overview", "Stud_Usage", "Data_userTable", "Data_accTable", "Data_courseMember", "Data_contentTable", "Data_Login"}
         ' Each sheet goes after the current last sheet, so the seven end up at the back of the
         ' workbook in array order. Naming a sheet after one that already exists raises an error
         ' and leaves the just-added sheet unnamed, so running this twice on one workbook fails
         ' here.
-        For i As Integer = 0 To UBound(objArray)
+        For i As Integer = 0 To UBound(sheetNames)
             'add new worksheet and rename it
-            Globals.Application.ActiveWorkbook.Worksheets.Add(After:=Globals.Application.ActiveWorkbook.Worksheets(Globals.Application.ActiveWorkbook.Worksheets.Count)).Name = objArray(i)
+            Globals.Application.ActiveWorkbook.Worksheets.Add(After:=Globals.Application.ActiveWorkbook.Worksheets(Globals.Application.ActiveWorkbook.Worksheets.Count)).Name = sheetNames(i)
         Next
         'draw the Data_info in the first sheet
         'Checkpoint - input folder path
