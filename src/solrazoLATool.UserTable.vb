@@ -31,8 +31,8 @@ Partial Module solrazoLATool
         Dim q2 As Integer = 1
         numUser_UT = 0
 
-        ' The bound is an upper index, so each array has Length + 1 slots, and the loop at 72
-        ' writes all of them.
+        ' The bound is an upper index, so each array has Length + 1 slots; the loop that writes
+        ' the sheet below leaves out the last one, which stays empty.
         Dim arr_name(root.ChildNodes.Length)
         Dim arr_userName(root.ChildNodes.Length)
         Dim arr_userPK(root.ChildNodes.Length)
