@@ -26,8 +26,8 @@ Partial Module solrazoLATool
         On Error GoTo nofile:
 
         Globals.Application.Worksheets("Data_userTable").Select()
-        Dim uid_pk_all As Object(,) = rangeValueArray(Globals.Application.ActiveSheet.Range("A2", "A" & numUser_UT + 1))
-        Dim uid_all As Object(,) = rangeValueArray(Globals.Application.ActiveSheet.Range("B2", "B" & numUser_UT + 1))
+        Dim uid_all As Object(,) = rangeValueArray(Globals.Application.ActiveSheet.Range("A2", "A" & numUser_UT + 1))
+        Dim uid_pk_all As Object(,) = rangeValueArray(Globals.Application.ActiveSheet.Range("B2", "B" & numUser_UT + 1))
 
         Globals.Application.Worksheets("Data_accTable").Select()
 
@@ -114,7 +114,7 @@ Partial Module solrazoLATool
             Dim condi_1_2_3_4_6 As Boolean = True
             If condi_1_2_3_4_6 = True Then
                 Dim uid_pk_c As String = split_aLine_c(2)
-                Dim position_uid As Integer = returnPositionArray1(uid_all, uid_pk_c)
+                Dim position_uid As Integer = returnPositionArray1(uid_pk_all, uid_pk_c)
                 ' A user primary key missing from the user table gives position 0, and the row is
                 ' skipped.
                 Dim condi_1 As Boolean = position_uid <> 0
@@ -131,9 +131,9 @@ Partial Module solrazoLATool
 
                     data_acc_all(0, 0) = split_aLine_c(0)
                     data_acc_all(0, 1) = split_aLine_c(1)
-                    ' position_uid is used as the row of uid_pk_all, so columns A and B of
+                    ' position_uid is used as the row of uid_all, so columns A and B of
                     ' Data_userTable must stay row-aligned.
-                    data_acc_all(0, 2) = uid_pk_all(position_uid, 1)
+                    data_acc_all(0, 2) = uid_all(position_uid, 1)
                     data_acc_all(0, 3) = split_aLine_c(3)
 
                     ' The "{unset id}" placeholder becomes empty so the later emptiness tests
