@@ -187,10 +187,10 @@ Partial Module solrazoLATool
                     'refine event_type into component
                     event_category = "Content"
 
-                    Dim taketestState07 As Boolean = internal_handle_acc = "content"
-                    Dim taketestState08 As Boolean = internal_handle_acc = ""
-                    Dim taketestState09 As Boolean = event_type_acc = "/webapps/blackboard/execute/displayLearningUnit"
-                    Dim condi_4_1 As Boolean = taketestState07 Or (taketestState08 And taketestState09)
+                    Dim cc1 As Boolean = internal_handle_acc = "content"
+                    Dim cc2 As Boolean = internal_handle_acc = ""
+                    Dim cc3 As Boolean = event_type_acc = "/webapps/blackboard/execute/displayLearningUnit"
+                    Dim condi_4_1 As Boolean = cc1 Or (cc2 And cc3)
                     If condi_4_1 = True Then
                         Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & CStr(R_acc_num + 1)).Value = 1
                     End If
