@@ -192,53 +192,53 @@ Partial Module solrazoLATool
                     Dim cc3 As Boolean = event_type_acc = "/webapps/blackboard/execute/displayLearningUnit"
                     Dim condi_4_1 As Boolean = cc1 Or (cc2 And cc3)
                     If condi_4_1 = True Then
-                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & CStr(R_acc_num + 1)).Value = 1
+                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & (R_acc_num + 1)).Value = 1
                     End If
 
                     event_category = "Grade Center"
                     If internal_handle_acc = "check_grade" Or internal_handle_acc = "view_attempts" Then
-                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & CStr(R_acc_num + 1)).Value = 1
+                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & (R_acc_num + 1)).Value = 1
                     End If
 
                     event_category = "Groups"
                     ' Any group id counts as Groups. Discussion Forum, Email, Assignment and Wikis
                     ' all require an empty group id, so group activity is flagged only here.
                     If group_id_acc <> "" Or Left(internal_handle_acc, 8) = "cp_group" Or internal_handle_acc = "groups" Then
-                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & CStr(R_acc_num + 1)).Value = 1
+                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & (R_acc_num + 1)).Value = 1
                     End If
 
                     event_category = "Announcement"
                     If internal_handle_acc = "my_announcements" Or internal_handle_acc = "announcements_entry" Or internal_handle_acc = "announcements" Then
-                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & CStr(R_acc_num + 1)).Value = 1
+                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & (R_acc_num + 1)).Value = 1
                     End If
 
                     'newCat started
                     event_category = "Message"
                     If internal_handle_acc = "message_manager" Or internal_handle_acc = "messages" Then
-                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & CStr(R_acc_num + 1)).Value = 1
+                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & (R_acc_num + 1)).Value = 1
                     End If
 
                     event_category = "Discussion Forum"
                     Dim enterDiscussion As Boolean = (group_id_acc = "") And (discussion_id_acc <> "")
                     If enterDiscussion = True Then
-                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & CStr(R_acc_num + 1)).Value = 1
+                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & (R_acc_num + 1)).Value = 1
                     End If
 
                     event_category = "Email"
                     Dim useEmail As Boolean = (group_id_acc = "")
                     Dim useEmail2 As Boolean = (internal_handle_acc = "send_email") Or (Left(internal_handle_acc, 6) = "email_")
                     If useEmail = True And useEmail2 = True Then
-                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & CStr(R_acc_num + 1)).Value = 1
+                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & (R_acc_num + 1)).Value = 1
                     End If
 
                     event_category = "Roster"
                     If internal_handle_acc = "student_roster" Then
-                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & CStr(R_acc_num + 1)).Value = 1
+                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & (R_acc_num + 1)).Value = 1
                     End If
 
                     event_category = "Contacts"
                     If internal_handle_acc = "staff_information" Then
-                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & CStr(R_acc_num + 1)).Value = 1
+                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & (R_acc_num + 1)).Value = 1
                     End If
 
                     event_category = "Journals"
@@ -248,7 +248,7 @@ Partial Module solrazoLATool
                     Dim jc4 As Boolean = internal_handle_acc = "edit_journal_entry"
                     Dim jc5 As Boolean = internal_handle_acc = "view_draft_journal_entry"
                     If jc1 = True Or jc2 = True Or jc3 = True Or jc4 = True Or jc5 = True Then
-                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & CStr(R_acc_num + 1)).Value = 1
+                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & (R_acc_num + 1)).Value = 1
                     End If
 
                     event_category = "Blogs"
@@ -258,19 +258,19 @@ Partial Module solrazoLATool
                     Dim bc4 As Boolean = internal_handle_acc = "edit_blog_entry"
                     Dim bc5 As Boolean = internal_handle_acc = "view_draft_blog_entry"
                     If bc1 = True Or bc2 = True Or bc3 = True Or bc4 = True Or bc5 = True Then
-                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & CStr(R_acc_num + 1)).Value = 1
+                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & (R_acc_num + 1)).Value = 1
                     End If
 
                     event_category = "Glossary"
                     If Left(internal_handle_acc, 8) = "glossary" Then
-                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & CStr(R_acc_num + 1)).Value = 1
+                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & (R_acc_num + 1)).Value = 1
                     End If
 
                     event_category = "Assignment"
                     Dim as1 As Boolean = group_id_acc = ""
                     Dim as2 As Boolean = Left(event_type_acc, 20) = "/webapps/assignment/"
                     If as1 = True And as2 = True Then
-                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & CStr(R_acc_num + 1)).Value = 1
+                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & (R_acc_num + 1)).Value = 1
                     End If
 
                     event_category = "Test/survey"
@@ -278,7 +278,7 @@ Partial Module solrazoLATool
                        event_type_acc = "/webapps/assessment/take/launch.jsp" Or _
                        event_type_acc = "/webapps/assessment/take/submitted.jsp" Or _
                        event_type_acc = "/webapps/assessment/review/review.jsp" Then
-                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & CStr(R_acc_num + 1)).Value = 1
+                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & (R_acc_num + 1)).Value = 1
                     End If
 
                     'newCat ended
@@ -286,20 +286,20 @@ Partial Module solrazoLATool
                     'new category started
                     event_category = "Calendar"
                     If Left(event_type_acc, 18) = "/webapps/calendar/" Then
-                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & CStr(R_acc_num + 1)).Value = 1
+                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & (R_acc_num + 1)).Value = 1
                     End If
 
                     event_category = "Wikis"
                     Dim wc1 As Boolean = group_id_acc = ""
                     Dim wc2 As Boolean = Left(event_type_acc, 25) = "/webapps/Bb-wiki-BBLEARN/"
                     If wc1 = True And wc2 = True Then
-                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & CStr(R_acc_num + 1)).Value = 1
+                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & (R_acc_num + 1)).Value = 1
                     End If
 
                     event_category = "Turnitin Assignments"
                     Dim tu1 As Boolean = Left(event_type_acc, 31) = "/webapps/turn-plgnhndl-BBLEARN/"
                     If tu1 = True Then
-                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & CStr(R_acc_num + 1)).Value = 1
+                        Globals.Application.ActiveSheet.Range(ColumnLetter(returnPositionArray(col_header, event_category) + 1) & (R_acc_num + 1)).Value = 1
                     End If
 
                     'newCat ended
@@ -311,13 +311,13 @@ Partial Module solrazoLATool
 
                     ' Every 100000 rows the view moves to the current row and the form repaints.
                     If (R_acc_num Mod 100000 = 0) Then
-                        Globals.Application.ActiveSheet.Range("A" & CStr(R_acc_num + 1)).Select()
+                        Globals.Application.ActiveSheet.Range("A" & (R_acc_num + 1)).Select()
                         frm.Update()
                     End If
 
                     ' The row is written after its flags. The flags sit in column M onward, so
                     ' writing A:L does not overwrite them.
-                    Globals.Application.ActiveSheet.Range("A" & CStr(R_acc_num + 1) & ":L" & CStr(R_acc_num + 1)) = data_acc_all
+                    Globals.Application.ActiveSheet.Range("A" & (R_acc_num + 1) & ":L" & (R_acc_num + 1)) = data_acc_all
                 End If
             End If
         Loop While aLine_c IsNot Nothing
@@ -344,16 +344,16 @@ Partial Module solrazoLATool
             ' Column K copies the session id only when the timestamp falls within the Overview
             ' period. For row 2 the formula is
             ' =IF(AND(Overview!$B$4<=J2,Overview!$C$4>=J2),I2,"").
-            session_ft(ii, 0) = "=IF(AND(Overview!$B$4<=J" & CStr(ii + 2) & _
-                                ",Overview!$C$4>=J" & CStr(ii + 2) & _
-                                "),I" & CStr(ii + 2) & ",""" & """)"
+            session_ft(ii, 0) = "=IF(AND(Overview!$B$4<=J" & (ii + 2) & _
+                                ",Overview!$C$4>=J" & (ii + 2) & _
+                                "),I" & (ii + 2) & ",""" & """)"
             ' Column L keeps a session id only at its first appearance in K above it, so each
             ' session is listed once. For row 3 the formula is
             ' =IF(ISNA(MATCH(K3,$K$1:K2,0)),K3,"").
-            session_ft(ii, 1) = "=IF(ISNA(MATCH(K" & CStr(ii + 2) & ",$K$1:K" & CStr(ii + 1) & _
-                ",0)),K" & CStr(ii + 2) & ",""" & """)"
-            Globals.Application.ActiveSheet.range("K" & CStr(ii + 2)).value = session_ft(ii, 0)
-            Globals.Application.ActiveSheet.range("L" & CStr(ii + 2)).value = session_ft(ii, 1)
+            session_ft(ii, 1) = "=IF(ISNA(MATCH(K" & (ii + 2) & ",$K$1:K" & (ii + 1) & _
+                ",0)),K" & (ii + 2) & ",""" & """)"
+            Globals.Application.ActiveSheet.range("K" & (ii + 2)).value = session_ft(ii, 0)
+            Globals.Application.ActiveSheet.range("L" & (ii + 2)).value = session_ft(ii, 1)
         Next
 
         '*** execution time
