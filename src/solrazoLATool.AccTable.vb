@@ -35,8 +35,6 @@ Partial Module solrazoLATool
 
         '*** get the column header online (for the main part) and then add the header on the spreadsheet
 
-        Dim oldValue(0 To 12) As String
-
         Dim col_header() As Object = New Object(27) {}
         ' Split returns a new 29-element array in place of the preallocated one. The header order
         ' fixes every column position used below.
@@ -79,8 +77,6 @@ Partial Module solrazoLATool
         Dim R_acc_num As Long = 0
         Dim data_acc_all(0, 11) As Object
         Dim iii As Integer = 1
-        Dim eachResource_previous As String = ""
-        Dim data_content_all(0, 16) As Object
         Dim event_type_acc As String = ""
         Dim discussion_id_acc As String = ""
         Dim group_id_acc As String = ""

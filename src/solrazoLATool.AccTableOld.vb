@@ -58,8 +58,6 @@ On Error GoTo ErrHandler
 
         Dim strLine As String
 
-        Dim temp1(12) As String
-
         Dim sorTable(27) As Object
         ' The 29 titles fill row 1 from A to AC. The titles from Content onward match the 17 flag
         ' columns M to AC.
@@ -76,7 +74,6 @@ On Error GoTo ErrHandler
         Dim v_oneLine_acc1(0, 11) As Object
         Dim v_loopItem As Integer = 1
 
-        Dim content_string As String = ""
         Dim v_oneLine_acc2(0, 16) As Object
 
         Dim stringContent As String = ""
