@@ -38,13 +38,13 @@ On Error GoTo ErrHandler
 
         Globals.Application.Worksheets("Data_userTable").Select()
 
-        Dim sortList_userPK As Object(,)
         Dim sortList_userID As Object(,)
+        Dim sortList_userPK As Object(,)
 
         ' The value of a multi-cell range is a 1-based two-dimensional array, so a matched user is
-        ' read later as sortList_userPK(userNO, 1).
-        sortList_userPK = rangeValueArray(Globals.Application.ActiveSheet.Range("A2", "A" & (numUser_UT + 1)))
-        sortList_userID = rangeValueArray(Globals.Application.ActiveSheet.Range("B2", "B" & (numUser_UT + 1)))
+        ' read later as sortList_userID(userNO, 1).
+        sortList_userID = rangeValueArray(Globals.Application.ActiveSheet.Range("A2", "A" & (numUser_UT + 1)))
+        sortList_userPK = rangeValueArray(Globals.Application.ActiveSheet.Range("B2", "B" & (numUser_UT + 1)))
 
         '############################結構➊
         'sorTable是一個一維表格，作用是為dataTable的欄目標題
@@ -98,7 +98,7 @@ On Error GoTo ErrHandler
         Dim userNO As Integer
 
         Dim v_yearMonth As String
-        Dim v_sord_pk As String
+        Dim v_user_pk As String
         Dim v_checkIFUserID As Boolean
         Dim v_checkIFUserTotalSession As Boolean
         Dim v_featureData As String
@@ -132,9 +132,9 @@ On Error GoTo ErrHandler
 
             If v_yearMonth = "2017-07" Then
 
-                v_sord_pk = v_oneLine_acc(2)
+                v_user_pk = v_oneLine_acc(2)
 
-                userNO = returnPositionArray1(sortList_userID, v_sord_pk)
+                userNO = returnPositionArray1(sortList_userPK, v_user_pk)
                 '檢查User存在不存在 (機構內)
                 v_checkIFUserID = userNO <> 0
 
@@ -155,7 +155,7 @@ On Error GoTo ErrHandler
                     v_oneLine_acc1(0, 1) = v_oneLine_acc(1)
                     ' Column C gets the user's value from column A of Data_userTable, not the raw
                     ' field 2.
-                    v_oneLine_acc1(0, 2) = sortList_userPK(userNO, 1)
+                    v_oneLine_acc1(0, 2) = sortList_userID(userNO, 1)
                     v_oneLine_acc1(0, 3) = v_oneLine_acc(3)
                     v_oneLine_acc1(0, 4) = Replace(CStr(v_oneLine_acc(4)), "{unset id}", "")
                     v_oneLine_acc1(0, 5) = Replace(CStr(v_oneLine_acc(5)), "{unset id}", "")
