@@ -18,7 +18,7 @@ Partial Module solrazoLATool
         Globals.Application.Worksheets("Data_info").Select()
         Dim strFolder As String = Globals.Application.ActiveSheet.range("B2").value
 
-        Dim CourseID As String = ""
+        Dim fileName As String = ""
 
 
 
@@ -27,8 +27,8 @@ Partial Module solrazoLATool
         Dim numItems As Integer = Globals.Application.WorksheetFunction.CountA(Globals.Application.ActiveSheet.range("E:E"))
 
         For i As Integer = 1 To numItems
-            ' If several rows match, the last match gives CourseID.
-            If Globals.Application.ActiveSheet.range("E" & i).value = "course/x-bb-trackingevent" Then CourseID = CStr(Globals.Application.ActiveSheet.range("F" & i).value)
+            ' If several rows match, the last match gives fileName.
+            If Globals.Application.ActiveSheet.range("E" & i).value = "course/x-bb-trackingevent" Then fileName = CStr(Globals.Application.ActiveSheet.range("F" & i).value)
         Next
 
 
@@ -52,9 +52,9 @@ On Error GoTo ErrHandler
         Globals.Application.Worksheets("Data_accTable").Select()
 
 
-        Dim v_accessType As String
-        ' The log file is expected at <folder>\<CourseID>.dat.
-        v_accessType = strFolder & "\" & CourseID & ".dat"
+        Dim v_filePath As String
+        ' The log file is expected at <folder>\<fileName>.dat.
+        v_filePath = strFolder & "\" & fileName & ".dat"
 
         Dim strLine As String
 
@@ -93,7 +93,7 @@ On Error GoTo ErrHandler
         progressBaseText = frm.Label1.Text
 
 
-        Dim sr As StreamReader = New StreamReader(v_accessType)
+        Dim sr As StreamReader = New StreamReader(v_filePath)
 
         Dim userNO As Integer
 
