@@ -76,10 +76,10 @@ On Error GoTo ErrHandler
 
         Dim v_oneLine_acc2(0, 16) As Object
 
-        Dim stringContent As String = ""
-        Dim stringGGGroupID As String = ""
-        Dim stringGGDatatype As String = ""
-        Dim stringGGInternalHandle As String = ""
+        Dim stringData As String = ""
+        Dim stringDiscussionID As String = ""
+        Dim stringGroupID As String = ""
+        Dim stringInternalHandle As String = ""
         Dim vTitle As String = ""
 
 
@@ -171,19 +171,19 @@ On Error GoTo ErrHandler
                     '#################以下為另一個表格orderTable
                     '定義Assignment -> 1
                     '###########################################---------Start-----------############################
-                    stringContent = v_oneLine_acc1(0, sorNO_data)
-                    stringGGGroupID = v_oneLine_acc1(0, sorNO_discussionID)
+                    stringData = v_oneLine_acc1(0, sorNO_data)
+                    stringDiscussionID = v_oneLine_acc1(0, sorNO_discussionID)
                     ' This holds the group id column. Groups, Email, Discussion Board, Assignment
                     ' and Wikis test it for being empty.
-                    stringGGDatatype = v_oneLine_acc1(0, sorNO_groupID)
-                    stringGGInternalHandle = v_oneLine_acc1(0, sorNO_internalHandle)
+                    stringGroupID = v_oneLine_acc1(0, sorNO_groupID)
+                    stringInternalHandle = v_oneLine_acc1(0, sorNO_internalHandle)
 
                     '第一部分Assignment定義######################################################################################################################################################################################
                     '部分變數定義
                     vTitle = "Content"
-                    v_devWord1 = stringGGInternalHandle = "content"
-                    v_devWord2 = stringGGInternalHandle = ""
-                    v_devWord3 = stringContent = "/webapps/blackboard/execute/displayLearningUnit"
+                    v_devWord1 = stringInternalHandle = "content"
+                    v_devWord2 = stringInternalHandle = ""
+                    v_devWord3 = stringData = "/webapps/blackboard/execute/displayLearningUnit"
 
                     ' This reads as: handle "content", or an empty handle on the learning-unit
                     ' page.
@@ -197,34 +197,34 @@ On Error GoTo ErrHandler
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Grade Center"
-                    If stringGGInternalHandle = "check_grade" Or stringGGInternalHandle = "view_attempts" Then
+                    If stringInternalHandle = "check_grade" Or stringInternalHandle = "view_attempts" Then
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
                     Else
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Groups"
-                    If stringGGDatatype <> "" Or Left(stringGGInternalHandle, 8) = "cp_group" Or stringGGInternalHandle = "groups" Then
+                    If stringGroupID <> "" Or Left(stringInternalHandle, 8) = "cp_group" Or stringInternalHandle = "groups" Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
                     Else
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Announcement"
-                    If stringGGInternalHandle = "my_announcements" Or stringGGInternalHandle = "announcements_entry" Or stringGGInternalHandle = "announcements" Then
+                    If stringInternalHandle = "my_announcements" Or stringInternalHandle = "announcements_entry" Or stringInternalHandle = "announcements" Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
                     Else
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Message"
-                    If stringGGInternalHandle = "message_manager" Or stringGGInternalHandle = "messages" Then
+                    If stringInternalHandle = "message_manager" Or stringInternalHandle = "messages" Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
                     Else
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Discussion Board"
-                    v_devWord1 = stringGGDatatype = "" And stringGGGroupID <> ""
+                    v_devWord1 = stringGroupID = "" And stringDiscussionID <> ""
 
                     If v_devWord1 Then
 
@@ -233,8 +233,8 @@ On Error GoTo ErrHandler
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Email"
-                    v_devWord1 = stringGGDatatype = ""
-                    v_devWord2 = stringGGInternalHandle = "send_email" Or Left(stringGGInternalHandle, 6) = "email_"
+                    v_devWord1 = stringGroupID = ""
+                    v_devWord2 = stringInternalHandle = "send_email" Or Left(stringInternalHandle, 6) = "email_"
                     If v_devWord1 And v_devWord2 Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
@@ -242,25 +242,25 @@ On Error GoTo ErrHandler
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Roster"
-                    If stringGGInternalHandle = "student_roster" Then
+                    If stringInternalHandle = "student_roster" Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
                     Else
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Contacts"
-                    If stringGGInternalHandle = "staff_information" Then
+                    If stringInternalHandle = "staff_information" Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
                     Else
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Journals"
-                    v_devWord1 = stringGGInternalHandle = "journal"
-                    v_devWord2 = stringGGInternalHandle = "journal_view"
-                    v_devWord3 = stringGGInternalHandle = "add_journal_entry"
-                    v_devWord4 = stringGGInternalHandle = "edit_journal_entry"
-                    v_devWord5 = stringGGInternalHandle = "view_draft_journal_entry"
+                    v_devWord1 = stringInternalHandle = "journal"
+                    v_devWord2 = stringInternalHandle = "journal_view"
+                    v_devWord3 = stringInternalHandle = "add_journal_entry"
+                    v_devWord4 = stringInternalHandle = "edit_journal_entry"
+                    v_devWord5 = stringInternalHandle = "view_draft_journal_entry"
                     If v_devWord1 Or v_devWord2 Or v_devWord3 Or v_devWord4 Or v_devWord5 Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
@@ -268,11 +268,11 @@ On Error GoTo ErrHandler
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Blogs"
-                    v_devWord1 = stringGGInternalHandle = "blogs"
-                    v_devWord2 = stringGGInternalHandle = "blog_view"
-                    v_devWord3 = stringGGInternalHandle = "add_blog_entry"
-                    v_devWord4 = stringGGInternalHandle = "edit_blog_entry"
-                    v_devWord5 = stringGGInternalHandle = "view_draft_blog_entry"
+                    v_devWord1 = stringInternalHandle = "blogs"
+                    v_devWord2 = stringInternalHandle = "blog_view"
+                    v_devWord3 = stringInternalHandle = "add_blog_entry"
+                    v_devWord4 = stringInternalHandle = "edit_blog_entry"
+                    v_devWord5 = stringInternalHandle = "view_draft_blog_entry"
                     If v_devWord1 Or v_devWord2 Or v_devWord3 Or v_devWord4 Or v_devWord5 Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
@@ -280,7 +280,7 @@ On Error GoTo ErrHandler
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Glossary"
-                    v_devWord1 = Left(stringGGInternalHandle, 8) = "glossary"
+                    v_devWord1 = Left(stringInternalHandle, 8) = "glossary"
                     If v_devWord1 Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
@@ -288,7 +288,7 @@ On Error GoTo ErrHandler
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Assignment"
-                    If stringGGDatatype = "" And Left(stringContent, 20) = "/webapps/assignment/" Then
+                    If stringGroupID = "" And Left(stringData, 20) = "/webapps/assignment/" Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
                     Else
@@ -297,7 +297,7 @@ On Error GoTo ErrHandler
 
 
                     vTitle = "Test/survey"
-                    If stringContent = "/webapps/assessment/take/launchAssessment.jsp" Or stringContent = "/webapps/assessment/take/launch.jsp" Or stringContent = "/webapps/assessment/take/submitted.jsp" Or stringContent = "/webapps/assessment/review/review.jsp" Then
+                    If stringData = "/webapps/assessment/take/launchAssessment.jsp" Or stringData = "/webapps/assessment/take/launch.jsp" Or stringData = "/webapps/assessment/take/submitted.jsp" Or stringData = "/webapps/assessment/review/review.jsp" Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
                     Else
@@ -305,15 +305,15 @@ On Error GoTo ErrHandler
                     End If
                     vTitle = "Calendar"
 
-                    If Left(stringContent, 18) = "/webapps/calendar/" Then
+                    If Left(stringData, 18) = "/webapps/calendar/" Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
                     Else
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Wikis"
-                    v_devWord1 = stringGGDatatype = ""
-                    v_devWord2 = Left(stringContent, 25) = "/webapps/Bb-wiki-BBLEARN/"
+                    v_devWord1 = stringGroupID = ""
+                    v_devWord2 = Left(stringData, 25) = "/webapps/Bb-wiki-BBLEARN/"
                     If v_devWord1 And v_devWord2 Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
@@ -321,17 +321,17 @@ On Error GoTo ErrHandler
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Turnitin Assignments"
-                    v_devWord1 = Left(stringContent, 31) = "/webapps/turn-plgnhndl-BBLEARN/"
+                    v_devWord1 = Left(stringData, 31) = "/webapps/turn-plgnhndl-BBLEARN/"
                     If v_devWord1 Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
                     Else
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
-                    stringContent = ""
-                    stringGGGroupID = ""
-                    stringGGDatatype = ""
-                    stringGGInternalHandle = ""
+                    stringData = ""
+                    stringDiscussionID = ""
+                    stringGroupID = ""
+                    stringInternalHandle = ""
                     '###########################################---------End-----------############################
                     'orderTable定義完畢
 
