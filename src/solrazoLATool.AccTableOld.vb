@@ -100,10 +100,10 @@ On Error GoTo ErrHandler
         Dim v_yearMonth As String
         Dim v_user_pk As String
         Dim v_checkIFUserID As Boolean
-        Dim v_checkIFUserTotalSession As Boolean
-        Dim v_featureData As String
-        Dim v_featureData1 As String
-        Dim v_featureData2 As Boolean
+        Dim v_checkIFSession As Boolean
+        Dim v_data As String
+        Dim v_internalHandle As String
+        Dim v_checkIFNotHandler As Boolean
         Dim v_devWord1 As Boolean
         Dim v_devWord2 As Boolean
         Dim v_devWord3 As Boolean
@@ -139,18 +139,18 @@ On Error GoTo ErrHandler
                 v_checkIFUserID = userNO <> 0
 
                 ' Events whose session field is "-1" are dropped.
-                v_checkIFUserTotalSession = CStr(v_oneLine_acc(8)) <> "-1"
+                v_checkIFSession = CStr(v_oneLine_acc(8)) <> "-1"
 
 
-                v_featureData = v_oneLine_acc(1)
+                v_data = v_oneLine_acc(1)
 
-                v_featureData1 = v_oneLine_acc(7)
+                v_internalHandle = v_oneLine_acc(7)
                 ' And binds tighter than Or. The event is dropped only when all of these hold:
                 ' data starts with the handler prefix, data ends with either synthetic suffix, and
                 ' the internal handle is empty.
-                v_featureData2 = (Left(v_featureData, 12) <> "{""handler"":""") Or (Right(v_featureData, 20) <> """,""synthetic"":false}") And (Right(v_featureData, 19) <> """,""synthetic"":true}") Or v_featureData1 <> ""
+                v_checkIFNotHandler = (Left(v_data, 12) <> "{""handler"":""") Or (Right(v_data, 20) <> """,""synthetic"":false}") And (Right(v_data, 19) <> """,""synthetic"":true}") Or v_internalHandle <> ""
 
-                If v_checkIFUserID And v_checkIFUserTotalSession And v_featureData2 Then
+                If v_checkIFUserID And v_checkIFSession And v_checkIFNotHandler Then
                     v_oneLine_acc1(0, 0) = v_oneLine_acc(0)
                     v_oneLine_acc1(0, 1) = v_oneLine_acc(1)
                     ' Column C gets the user's value from column A of Data_userTable, not the raw
