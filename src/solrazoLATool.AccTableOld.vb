@@ -64,8 +64,8 @@ On Error GoTo ErrHandler
         sorTable = Split("event type,data,user pk,course id,content id,discussion id,group id,internal handle,session id,timestamp,session id in the period,session id in the period (no duplicate),Content,Grade Center,Groups,Assignment,Test/survey,Announcement,Email,Message,Discussion Board,Journals,Blogs,Wikis,Turnitin Assignments,Glossary,Calendar,Roster,Contacts", ",")
 
         Globals.Application.ActiveSheet.Cells(1, 1).Select()
-        For v_title As Integer = 1 To UBound(sorTable) + 1
-            Globals.Application.ActiveCell.Offset(0, v_title - 1).value = sorTable(v_title - 1)
+        For v_column As Integer = 1 To UBound(sorTable) + 1
+            Globals.Application.ActiveCell.Offset(0, v_column - 1).value = sorTable(v_column - 1)
         Next
 
         Dim v_loopLine As Long
@@ -104,11 +104,11 @@ On Error GoTo ErrHandler
         Dim v_data As String
         Dim v_internalHandle As String
         Dim v_checkIFNotHandler As Boolean
-        Dim v_devWord1 As Boolean
-        Dim v_devWord2 As Boolean
-        Dim v_devWord3 As Boolean
-        Dim v_devWord4 As Boolean
-        Dim v_devWord5 As Boolean
+        Dim v_cond1 As Boolean
+        Dim v_cond2 As Boolean
+        Dim v_cond3 As Boolean
+        Dim v_cond4 As Boolean
+        Dim v_cond5 As Boolean
 
         Do
 
@@ -181,13 +181,13 @@ On Error GoTo ErrHandler
                     '第一部分Assignment定義######################################################################################################################################################################################
                     '部分變數定義
                     vTitle = "Content"
-                    v_devWord1 = stringInternalHandle = "content"
-                    v_devWord2 = stringInternalHandle = ""
-                    v_devWord3 = stringData = "/webapps/blackboard/execute/displayLearningUnit"
+                    v_cond1 = stringInternalHandle = "content"
+                    v_cond2 = stringInternalHandle = ""
+                    v_cond3 = stringData = "/webapps/blackboard/execute/displayLearningUnit"
 
                     ' This reads as: handle "content", or an empty handle on the learning-unit
                     ' page.
-                    If v_devWord1 Or v_devWord2 And v_devWord3 Then
+                    If v_cond1 Or v_cond2 And v_cond3 Then
 
                         ' Subtracting 12 maps a flag title's place in sorTable to a column of
                         ' v_oneLine_acc2, which spans M to AC. The offset must change if titles
@@ -224,18 +224,18 @@ On Error GoTo ErrHandler
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Discussion Board"
-                    v_devWord1 = stringGroupID = "" And stringDiscussionID <> ""
+                    v_cond1 = stringGroupID = "" And stringDiscussionID <> ""
 
-                    If v_devWord1 Then
+                    If v_cond1 Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
                     Else
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Email"
-                    v_devWord1 = stringGroupID = ""
-                    v_devWord2 = stringInternalHandle = "send_email" Or Left(stringInternalHandle, 6) = "email_"
-                    If v_devWord1 And v_devWord2 Then
+                    v_cond1 = stringGroupID = ""
+                    v_cond2 = stringInternalHandle = "send_email" Or Left(stringInternalHandle, 6) = "email_"
+                    If v_cond1 And v_cond2 Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
                     Else
@@ -256,32 +256,32 @@ On Error GoTo ErrHandler
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Journals"
-                    v_devWord1 = stringInternalHandle = "journal"
-                    v_devWord2 = stringInternalHandle = "journal_view"
-                    v_devWord3 = stringInternalHandle = "add_journal_entry"
-                    v_devWord4 = stringInternalHandle = "edit_journal_entry"
-                    v_devWord5 = stringInternalHandle = "view_draft_journal_entry"
-                    If v_devWord1 Or v_devWord2 Or v_devWord3 Or v_devWord4 Or v_devWord5 Then
+                    v_cond1 = stringInternalHandle = "journal"
+                    v_cond2 = stringInternalHandle = "journal_view"
+                    v_cond3 = stringInternalHandle = "add_journal_entry"
+                    v_cond4 = stringInternalHandle = "edit_journal_entry"
+                    v_cond5 = stringInternalHandle = "view_draft_journal_entry"
+                    If v_cond1 Or v_cond2 Or v_cond3 Or v_cond4 Or v_cond5 Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
                     Else
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Blogs"
-                    v_devWord1 = stringInternalHandle = "blogs"
-                    v_devWord2 = stringInternalHandle = "blog_view"
-                    v_devWord3 = stringInternalHandle = "add_blog_entry"
-                    v_devWord4 = stringInternalHandle = "edit_blog_entry"
-                    v_devWord5 = stringInternalHandle = "view_draft_blog_entry"
-                    If v_devWord1 Or v_devWord2 Or v_devWord3 Or v_devWord4 Or v_devWord5 Then
+                    v_cond1 = stringInternalHandle = "blogs"
+                    v_cond2 = stringInternalHandle = "blog_view"
+                    v_cond3 = stringInternalHandle = "add_blog_entry"
+                    v_cond4 = stringInternalHandle = "edit_blog_entry"
+                    v_cond5 = stringInternalHandle = "view_draft_blog_entry"
+                    If v_cond1 Or v_cond2 Or v_cond3 Or v_cond4 Or v_cond5 Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
                     Else
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Glossary"
-                    v_devWord1 = Left(stringInternalHandle, 8) = "glossary"
-                    If v_devWord1 Then
+                    v_cond1 = Left(stringInternalHandle, 8) = "glossary"
+                    If v_cond1 Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
                     Else
@@ -312,17 +312,17 @@ On Error GoTo ErrHandler
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Wikis"
-                    v_devWord1 = stringGroupID = ""
-                    v_devWord2 = Left(stringData, 25) = "/webapps/Bb-wiki-BBLEARN/"
-                    If v_devWord1 And v_devWord2 Then
+                    v_cond1 = stringGroupID = ""
+                    v_cond2 = Left(stringData, 25) = "/webapps/Bb-wiki-BBLEARN/"
+                    If v_cond1 And v_cond2 Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
                     Else
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 0
                     End If
                     vTitle = "Turnitin Assignments"
-                    v_devWord1 = Left(stringData, 31) = "/webapps/turn-plgnhndl-BBLEARN/"
-                    If v_devWord1 Then
+                    v_cond1 = Left(stringData, 31) = "/webapps/turn-plgnhndl-BBLEARN/"
+                    If v_cond1 Then
 
                         v_oneLine_acc2(0, returnPositionArray(sorTable, vTitle) - 12) = 1
                     Else
@@ -380,7 +380,7 @@ On Error GoTo ErrHandler
         Next
 
         ' The next free row in column A of Data_info, assuming the column has no gaps.
-        Dim kolom_tableRes As Integer = Globals.Application.WorksheetFunction.CountA(Globals.Application.Worksheets("Data_info").range("A:A")) + 1
+        Dim infoRow As Integer = Globals.Application.WorksheetFunction.CountA(Globals.Application.Worksheets("Data_info").range("A:A")) + 1
 
 
         Dim endDatetime As DateTime
@@ -390,7 +390,7 @@ On Error GoTo ErrHandler
         With Globals.Application.Worksheets("Data_info")
             ' The custom "hh" format shows only the hours part of the time span, so whole days are
             ' dropped from the run time.
-            .Range("A" & kolom_tableRes & ":B" & kolom_tableRes).Value = New String() {System.Reflection.MethodBase.GetCurrentMethod.Name, procTime.ToString("hh\:mm\:ss")}
+            .Range("A" & infoRow & ":B" & infoRow).Value = New String() {System.Reflection.MethodBase.GetCurrentMethod.Name, procTime.ToString("hh\:mm\:ss")}
         End With
 
         Exit Sub
