@@ -64,24 +64,24 @@ Partial Module solrazoLATool
         Application.ActiveSheet.range("G1:I" & numUser_UT + 1).value = arr_userInfo
         numUser_UT = numUser_UT - numNon_Student
         Dim arr_userName_UT(,) As Object
-        Dim arr_userAD_UT(,) As Object
+        Dim arr_fullName_UT(,) As Object
         ' A one-cell Range.Value is a scalar, not an array, so a single student is wrapped in a
         ' 1x1 array.
         If numUser_UT > 1 Then
             arr_userName_UT = Application.ActiveSheet.range("A2:A" & numUser_UT + 1).value
-            arr_userAD_UT = Application.ActiveSheet.range("C2:C" & numUser_UT + 1).value
+            arr_fullName_UT = Application.ActiveSheet.range("C2:C" & numUser_UT + 1).value
         Else
             ReDim arr_userName_UT(0, 0)
-            ReDim arr_userAD_UT(0, 0)
+            ReDim arr_fullName_UT(0, 0)
             arr_userName_UT(0, 0) = Application.ActiveSheet.range("A2").value
-            arr_userAD_UT(0, 0) = Application.ActiveSheet.range("C2").value
+            arr_fullName_UT(0, 0) = Application.ActiveSheet.range("C2").value
         End If
 
         Application.Worksheets("Stud_Usage").Select
         Application.ActiveSheet.Cells(1, 1).Select 'reset select
         ' Data starts at row 5; with 10 students the range is A5:A14.
         Application.ActiveSheet.Range("A5:A" & 5 + numUser_UT - 1).value = arr_userName_UT
-        Application.ActiveSheet.Range("B5:B" & 5 + numUser_UT - 1).value = arr_userAD_UT
+        Application.ActiveSheet.Range("B5:B" & 5 + numUser_UT - 1).value = arr_fullName_UT
 
         'border format
         With Application.ActiveSheet.Range("A4", "B" & numUser_UT + 3 + 2 - 1)
