@@ -28,18 +28,18 @@ Partial Module solrazoLATool
         topic = rangeValueArray(Globals.Application.ActiveSheet.Range("D2", "D" & maxRowContentTable))
 
         Dim countTemp% = 0
-        Dim atoz%
+        Dim row%
         ' Only rows with a non-empty column C are kept. usageCT and usageTable_h grow together, so
         ' each index names the same item in both.
-        For atoz = 1 To UBound(outcome)
-            If outcome(atoz, 1) <> "" Then
+        For row = 1 To UBound(outcome)
+            If outcome(row, 1) <> "" Then
                 'add header and add topic
                 ReDim Preserve usageCT(countTemp)
                 ' ReDim Preserve can resize only the last dimension, so the header is kept as one
                 ' row by n columns. That shape also writes across a single row later.
                 ReDim Preserve usageTable_h(0, countTemp)
-                usageCT(countTemp) = outcome(atoz, 1)
-                usageTable_h(0, countTemp) = topic(atoz, 1)
+                usageCT(countTemp) = outcome(row, 1)
+                usageTable_h(0, countTemp) = topic(row, 1)
                 countTemp += 1
             End If
         Next
@@ -59,7 +59,7 @@ Partial Module solrazoLATool
 
         Globals.Application.ActiveSheet.Range("A2").select()
         Dim usage(maxRowDataUsage - 2, UBound(usageCT)) As Object 'row 1 in excel is usage header from content table
-        Dim maxIndex_usage% = 0
+        Dim row_usage% = 0
         Dim tempCTName_usage$ = ""
         ' The starting label text is captured once so the dots replace each other instead of
         ' piling up.
@@ -67,15 +67,15 @@ Partial Module solrazoLATool
         Dim ctdot_usage$ = ""
         For i = 0 To maxRowDataUsage - 2
             ' Loop index i maps to sheet row i + 2, because row 1 holds the headers.
-            maxIndex_usage = i + 1 + 1 'Row 0 for header ,row 1 or i=0 for name. set start at i=1
-            tempCTName_usage = Globals.Application.ActiveSheet.Range("E" & maxIndex_usage).value
+            row_usage = i + 1 + 1 'Row 0 for header ,row 1 or i=0 for name. set start at i=1
+            tempCTName_usage = Globals.Application.ActiveSheet.Range("E" & row_usage).value
 
             ' A negative index or an empty name in column E leaves the row unmarked. A match at
             ' index k puts 1 in column 1 + maxColDataUsage + k.
             Dim arrayIndex% = returnPositionArray(usageCT, tempCTName_usage)
             If tempCTName_usage <> "" And arrayIndex >= 0 Then
                 Dim tempCol2_usage$ = ColumnLetter(1 + maxColDataUsage + arrayIndex)
-                Globals.Application.ActiveSheet.range(tempCol2_usage & maxIndex_usage).Value = 1
+                Globals.Application.ActiveSheet.range(tempCol2_usage & row_usage).Value = 1
             End If
 
             'state of class
