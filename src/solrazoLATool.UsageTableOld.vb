@@ -113,13 +113,13 @@ Partial Module solrazoLATool
         Globals.Application.Worksheets("Stud_Usage").Select()
         Globals.Application.ActiveSheet.Range("A4").Select()
 
-        ' rowF holds a column number and colF holds the row (4). The block starts just right of
-        ' the last filled cell to the right of A4.
-        Dim rowF As Integer = Globals.Application.ActiveCell.End(XlDirection.xlToRight).Column
-        Dim colF As Integer = Globals.Application.ActiveCell.Row
-        Globals.Application.ActiveSheet.Range(ColumnLetter(1 + rowF) & colF, ColumnLetter(1 + rowF + UBound(knowledgeElements, 1)) & colF).value = mats
+        ' lastCol is the column of the last filled cell to the right of A4, and headerRow is row
+        ' 4. The block starts just right of lastCol.
+        Dim lastCol As Integer = Globals.Application.ActiveCell.End(XlDirection.xlToRight).Column
+        Dim headerRow As Integer = Globals.Application.ActiveCell.Row
+        Globals.Application.ActiveSheet.Range(ColumnLetter(1 + lastCol) & headerRow, ColumnLetter(1 + lastCol + UBound(knowledgeElements, 1)) & headerRow).value = mats
         '''''set color
-        Globals.Application.ActiveSheet.Range(ColumnLetter(rowF + 1) & colF - 1, ColumnLetter(1 + rowF + UBound(mats, 2)) & colF).Select()
+        Globals.Application.ActiveSheet.Range(ColumnLetter(lastCol + 1) & headerRow - 1, ColumnLetter(1 + lastCol + UBound(mats, 2)) & headerRow).Select()
         With Globals.Application.Selection.Interior
             .Pattern = ClassConstant.XlPattern.xlPatternSolid
             .PatternColorIndex = ClassConstant.UnclassifiedConstants.xlAutomatic
@@ -129,7 +129,7 @@ Partial Module solrazoLATool
         End With
 
         ' Wrap and borders cover rows 3 to 4 from column C to the end of the new block.
-        Globals.Application.ActiveSheet.Range("C3:" & ColumnLetter(1 + rowF + UBound(mats, 2)) & colF).Select()
+        Globals.Application.ActiveSheet.Range("C3:" & ColumnLetter(1 + lastCol + UBound(mats, 2)) & headerRow).Select()
 
         With Globals.Application.Selection
             .VerticalAlignment = XlVAlign.xlVAlignTop
@@ -186,10 +186,10 @@ Partial Module solrazoLATool
             .Weight = XlBorderWeight.xlThin
         End With
 
-        Globals.Application.ActiveSheet.Range(ColumnLetter(rowF + 1) & colF - 1, ColumnLetter(rowF + UBound(mats, 2) + 1) & colF - 1).Merge()
-        Globals.Application.ActiveSheet.Range(ColumnLetter(rowF + 1) & colF - 1).Value = "Materials in content area"
-        Globals.Application.ActiveSheet.Range(ColumnLetter(rowF + 1) & colF - 1).HorizontalAlignment = ClassConstant.UnclassifiedConstants.xlLeft
-        Globals.Application.ActiveSheet.Range(ColumnLetter(rowF + 1) & colF - 1).VerticalAlignment = ClassConstant.UnclassifiedConstants.xlBottom
+        Globals.Application.ActiveSheet.Range(ColumnLetter(lastCol + 1) & headerRow - 1, ColumnLetter(lastCol + UBound(mats, 2) + 1) & headerRow - 1).Merge()
+        Globals.Application.ActiveSheet.Range(ColumnLetter(lastCol + 1) & headerRow - 1).Value = "Materials in content area"
+        Globals.Application.ActiveSheet.Range(ColumnLetter(lastCol + 1) & headerRow - 1).HorizontalAlignment = ClassConstant.UnclassifiedConstants.xlLeft
+        Globals.Application.ActiveSheet.Range(ColumnLetter(lastCol + 1) & headerRow - 1).VerticalAlignment = ClassConstant.UnclassifiedConstants.xlBottom
 
         ' The tall row lets wrapped material names show.
         Globals.Application.ActiveSheet.Range("A4").RowHeight = 45
