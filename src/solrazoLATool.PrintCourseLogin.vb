@@ -10,8 +10,8 @@ Partial Module solrazoLATool
         t1 = DateTime.Now
 
         Application.Worksheets("Data_Login").Select()
-        Dim numUser_Login As Integer
-        numUser_Login = Application.WorksheetFunction.CountA(Application.ActiveSheet.Range("I:I"))
+        Dim lastDateRow As Integer
+        lastDateRow = Application.WorksheetFunction.CountA(Application.ActiveSheet.Range("I:I"))
 
         Application.Worksheets("Data_Login").Select()
         Application.ActiveSheet.Range("N2").Value = "Have logged in"
@@ -75,7 +75,7 @@ Partial Module solrazoLATool
 
         Application.ActiveSheet.Shapes.AddChart(Excel.XlChartType.xlLine, myLeft + 2, myTop + 2, myRight - myLeft - 4, myBottom - myTop - 4).select()
 
-        Application.ActiveChart.SetSourceData(Source:=Application.Worksheets("Data_Login").Range("K1:L" & numUser_Login), PlotBy:=Excel.XlRowCol.xlColumns)
+        Application.ActiveChart.SetSourceData(Source:=Application.Worksheets("Data_Login").Range("K1:L" & lastDateRow), PlotBy:=Excel.XlRowCol.xlColumns)
         With Application.ActiveChart
             .Parent.Name = "courseLogin"
             .Legend.Delete()
