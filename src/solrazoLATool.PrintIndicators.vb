@@ -19,7 +19,7 @@ Partial Module solrazoLATool
         Dim array_countUserPerTable(numUser_UT - 1, 17 + numCols_accTable - 1) As Object
         Dim array_countUserPerCol(0, 17 + numCols_accTable - 1) As Object
         Dim temp_col As String
-        Dim temp_accTable As String, temp_acc As String, temp_date As String
+        Dim temp_accTable As String, temp_acc As String, temp_user As String
         Dim temp_tstart As String, temp_tend As String
 
         For i As Integer = 1 To numUser_UT
@@ -27,13 +27,13 @@ Partial Module solrazoLATool
                 temp_col = ColumnLetter(ii + 10 + 2)
                 temp_accTable = "Data_accTable!" & temp_col & ":" & temp_col
                 temp_acc = "Data_accTable!C:C"
-                temp_date = "Stud_Usage!A" & rowUser_UT - 1 + i
+                temp_user = "Stud_Usage!A" & rowUser_UT - 1 + i
                 temp_tstart = "Data_accTable!J:J,"">=""&Overview!B4"
                 temp_tend = "Data_accTable!J:J,""<=""&Overview!C4"
                 ' Sums this accTable column for rows whose column C equals the user name in column
                 ' A of this row, with the column J date inside Overview!B4:C4, both ends
                 ' inclusive.
-                array_countUserPerTable(i - 1, ii - 1) = "=SUMIFS(" & temp_accTable & "," & temp_acc & "," & temp_date & "," & temp_tstart & "," & temp_tend & ")"
+                array_countUserPerTable(i - 1, ii - 1) = "=SUMIFS(" & temp_accTable & "," & temp_acc & "," & temp_user & "," & temp_tstart & "," & temp_tend & ")"
 
                 ' This depends only on ii, so every user pass rewrites the same value.
                 array_countUserPerCol(0, ii - 1) = "=sum(" & ColumnLetter(2 + ii) & rowUser_UT & ":" & ColumnLetter(2 + ii) & rowUser_UT + numUser_UT - 1 & ")"
