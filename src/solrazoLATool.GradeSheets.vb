@@ -177,7 +177,7 @@ Partial Module solrazoLATool
 
             ' CountA + 1 is the next free row only if column A has no gaps. For example, 3 filled
             ' cells give row 4.
-            Dim irowdatainfo As Integer = CInt(Globals.Application.WorksheetFunction.CountA(.range("A:A")) + 1)
+            Dim irowdatainfo As Integer = Globals.Application.WorksheetFunction.CountA(.range("A:A")) + 1
             Dim endtime As DateTime = DateTime.Now
             Dim timediff As TimeSpan = endtime - start_time
             ' The escaped colons are literal, and hh shows only the hours part, so a run of a day

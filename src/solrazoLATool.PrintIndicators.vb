@@ -12,7 +12,7 @@ Partial Module solrazoLATool
         Globals.Application.Worksheets("Data_accTable").Select()
         ' Row 1's last used column minus 29 leaves the number of count columns beyond the fixed
         ' 17. For example, a last column of AE (31) gives 2, so 19 columns M:AE are counted.
-        Dim numCols_accTable As Integer : numCols_accTable = CInt(Globals.Application.ActiveSheet.Range("A1").End(XlDirection.xlToRight).Column - 10 - 2 - 17)
+        Dim numCols_accTable As Integer : numCols_accTable = Globals.Application.ActiveSheet.Range("A1").End(XlDirection.xlToRight).Column - 10 - 2 - 17
         Globals.Application.Worksheets("Stud_Usage").Select()
         Globals.Application.ActiveSheet.Range("C5").Select()
         Dim rowUser_UT As Integer : rowUser_UT = Globals.Application.ActiveCell.Row ''rowPilot+1 = 5
@@ -59,7 +59,7 @@ Partial Module solrazoLATool
         sh = Globals.Application.Worksheets("Data_info")
         Dim rowTime4 As Integer
         ' This takes the next free row only while column A has no gaps.
-        rowTime4 = CInt(Globals.Application.WorksheetFunction.CountA(sh.range("A:A")) + 1)
+        rowTime4 = Globals.Application.WorksheetFunction.CountA(sh.range("A:A")) + 1
         Dim timeend_sub As Date : timeend_sub = Now
         Dim sub_length As TimeSpan : sub_length = timeend_sub - timestartsub
         ' The "hh" format drops whole days, so a run of 24 hours or more shows only the remaining
