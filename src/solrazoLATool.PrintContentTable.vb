@@ -17,8 +17,8 @@ Partial Module solrazoLATool
         startTime = Date.Now
 
         Dim topTen(9, 0) As Object
-        Dim topTenUser(9, 0) As Object
-        Dim topTenName(9, 1) As Object
+        Dim topTenTitle(9, 0) As Object
+        Dim topTenViews(9, 1) As Object
 
         Globals.Application.Worksheets("Data_accTable").Select()
         Dim lastColAcc As Integer
@@ -63,12 +63,12 @@ Partial Module solrazoLATool
             ' ROWS(G$1:Gi) equals i, so row i takes the i-th largest count. COUNTIF skips names
             ' already listed above, so tied counts still give distinct items.
             topTen(i - 1, 0) = "=INDEX($C$2:$C$" & lastRow & ",MATCH(1,INDEX(($E$2:$E$" & lastRow & "=LARGE($E$2:$E$" & lastRow & ",ROWS(G$1:G" & i & ")))*(COUNTIF(G$1:G" & i & ",$C$2:$C$" & lastRow & ")=0),),0))" 'OK
-            topTenUser(i - 1, 0) = "=VLOOKUP(G" & i + 1 & ",C:D,2,FALSE)" 'OK
-            topTenName(i - 1, 0) = "=VLOOKUP(G" & i + 1 & ",C:E,3,FALSE)" 'OK
+            topTenTitle(i - 1, 0) = "=VLOOKUP(G" & i + 1 & ",C:D,2,FALSE)" 'OK
+            topTenViews(i - 1, 0) = "=VLOOKUP(G" & i + 1 & ",C:E,3,FALSE)" 'OK
         Next
         Globals.Application.ActiveSheet.Range("G2:G11") = topTen
-        Globals.Application.ActiveSheet.Range("H2:H11") = topTenUser
-        Globals.Application.ActiveSheet.Range("I2:I11") = topTenName
+        Globals.Application.ActiveSheet.Range("H2:H11") = topTenTitle
+        Globals.Application.ActiveSheet.Range("I2:I11") = topTenViews
 
         Dim id As Object(,)
         id = Globals.Application.ActiveSheet.Range("H2:H11").value
