@@ -34,25 +34,25 @@ Partial Module solrazoLATool
         ' This count includes the header and assumes column A has no gaps, so the data rows are 2
         ' to lastRow.
         Dim lastRow As Integer = Globals.Application.WorksheetFunction.CountA(Globals.Application.ActiveSheet.Range("A:A"))
-        Dim contentTable_user As Object(,)
-        Dim contentTable_id As Object(,)
-        contentTable_user = rangeValueArray(Globals.Application.ActiveSheet.Range("C2:C" & lastRow))
-        contentTable_id = rangeValueArray(Globals.Application.ActiveSheet.Range("A2:A" & lastRow))
+        Dim contentTable_contentId As Object(,)
+        Dim contentTable_views As Object(,)
+        contentTable_contentId = rangeValueArray(Globals.Application.ActiveSheet.Range("C2:C" & lastRow))
+        contentTable_views = rangeValueArray(Globals.Application.ActiveSheet.Range("A2:A" & lastRow))
 
         For i = 1 To lastRow - 1
             ' A content row whose code matches no header gets no count.
-            contentTable_id(i, 1) = ""
+            contentTable_views(i, 1) = ""
             For j = 1 To UBound(accTable_period_user, 2)
-                If accTable_period_user(1, j) = contentTable_user(i, 1) Then
+                If accTable_period_user(1, j) = contentTable_contentId(i, 1) Then
                     Dim logCol As String = ColumnLetter(17 + j)
                     ' Header j maps to Stud_Usage column 17+j, so j=1 sums column R. The range
                     ' covers numUser_UT+1 rows from row 5, e.g. R5:R15 when numUser_UT is 10.
-                    contentTable_id(i, 1) = "=SUM(Stud_Usage!" & logCol & start_row & ":" & logCol & (start_row + numUser_UT) & ")" 'compute number of views per row
+                    contentTable_views(i, 1) = "=SUM(Stud_Usage!" & logCol & start_row & ":" & logCol & (start_row + numUser_UT) & ")" 'compute number of views per row
                 End If
             Next
         Next
 
-        Globals.Application.ActiveSheet.Range("E2:E" & lastRow) = contentTable_id
+        Globals.Application.ActiveSheet.Range("E2:E" & lastRow) = contentTable_views
 
         ' GET TOP TEN ITEMS
         Globals.Application.Worksheets("Data_contentTable").Select()
