@@ -29,14 +29,14 @@ Partial Module solrazoLATool
         xmlDoc.validateOnParse = False
         xmlDoc.resolveExternals = False
         xmlDoc.Load(Target_folder & "\" & Target_extractData & ".dat")
-        Dim studentNameTotal = xmlDoc.DocumentElement
+        Dim rootElement = xmlDoc.DocumentElement
 
         Dim count = 0
         Dim position = 0
-        For Each sss1 In studentNameTotal.ChildNodes
+        For Each childNode In rootElement.ChildNodes
             ' If no OUTCOMEDEFINITIONS child exists, position stays 0 and the first child is
             ' scanned instead.
-            If sss1.BaseName = "OUTCOMEDEFINITIONS" Then
+            If childNode.BaseName = "OUTCOMEDEFINITIONS" Then
                 position = count
                 Exit For
             End If
@@ -51,7 +51,7 @@ Partial Module solrazoLATool
         Dim count1 As Integer = 0
         ' Any failure from here on shows the message and skips the run-time log.
         On Error GoTo ERR_:
-        For Each sss1 In studentNameTotal.ChildNodes.Item(position).ChildNodes
+        For Each definitionNode In rootElement.ChildNodes.Item(position).ChildNodes
             Dim valueName = ""
             Dim displayName As String = ""
             Dim AGGREGATIONMODEL = ""
@@ -61,7 +61,7 @@ Partial Module solrazoLATool
             Dim score As String = ""
             Dim status As String = ""
             Dim exempt As String = ""
-            For Each nn In sss1.ChildNodes
+            For Each nn In definitionNode.ChildNodes
                 If nn.BaseName = "TITLE" Then
                     valueName = nn.Attributes.Item(0).value
                     count1 = count1 + 1
