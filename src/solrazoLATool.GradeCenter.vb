@@ -97,25 +97,25 @@ Partial Module solrazoLATool
                                 gradeArray(4, LastRow1 - 1) = POINTSPOSSIBLE
                                 gradeArray(5, LastRow1 - 1) = AGGREGATIONMODEL
                                 'Above is sudo Attempt
-                                Dim UpdatedDateTime_sudo As String = ""
+                                Dim zoneTag As String = ""
                                 ' The last three characters of the OVERRIDE_GRADE date attribute
                                 ' are read as the time zone tag, and the score and date are taken
                                 ' from the siblings right after it (ck+1, ck+2) and the exempt
                                 ' flag from the one right before (ck-1), so this relies on that
                                 ' element order.
-                                UpdatedDateTime_sudo = outcomeNode.ChildNodes.Item(ck + 2).Attributes.Item(0).value.Substring(outcomeNode.ChildNodes.Item(ck + 2).Attributes.Item(0).value.Length - 3)
-                                Dim sudoHour As Integer
-                                Select Case UpdatedDateTime_sudo
+                                zoneTag = outcomeNode.ChildNodes.Item(ck + 2).Attributes.Item(0).value.Substring(outcomeNode.ChildNodes.Item(ck + 2).Attributes.Item(0).value.Length - 3)
+                                Dim zoneHours As Integer
+                                Select Case zoneTag
                                     Case Is = "CST"
-                                        sudoHour = 14
+                                        zoneHours = 14
                                     Case Is = "EST"
-                                        sudoHour = 13
+                                        zoneHours = 13
                                     Case Is = "EDT"
-                                        sudoHour = 12
+                                        zoneHours = 12
                                     Case Is = "HKT"
-                                        sudoHour = 0
+                                        zoneHours = 0
                                     Case Else
-                                        sudoHour = 0
+                                        zoneHours = 0
                                 End Select
                                 ' Only these four suffixes are stripped before the string converts
                                 ' to Date; any other suffix makes the conversion fail and jumps to
@@ -124,7 +124,7 @@ Partial Module solrazoLATool
                                 ' With the CST shift of 14 hours, an attempt at 10:00 CST is
                                 ' stored as 00:00 the next day; HKT and unknown tags are not
                                 ' shifted.
-                                gradeArray(6, LastRow1 - 1) = DateAdd("h", sudoHour, dateAttempted_sudo)
+                                gradeArray(6, LastRow1 - 1) = DateAdd("h", zoneHours, dateAttempted_sudo)
                                 gradeArray(7, LastRow1 - 1) = ""
                                 gradeArray(8, LastRow1 - 1) = outcomeNode.ChildNodes.Item(ck - 1).Attributes.Item(0).value
                                 gradeArray(9, LastRow1 - 1) = "Override"
@@ -145,26 +145,26 @@ Partial Module solrazoLATool
                                             If attemptField.BaseName = "STATUS" Then status = attemptField.Attributes.Item(0).Value
                                             If attemptField.BaseName = "EXEMPT" Then exempt = attemptField.Attributes.Item(0).Value
                                             If attemptField.BaseName = "DATEATTEMPTED" Then
-                                                Dim UpdatedDateTime_sudo As String = ""
-                                                UpdatedDateTime_sudo = attemptField.Attributes.Item(0).Value.Substring(attemptField.Attributes.Item(0).Value.Length - 3)
-                                                Dim sudoHour As Integer
-                                                Select Case UpdatedDateTime_sudo
+                                                Dim zoneTag As String = ""
+                                                zoneTag = attemptField.Attributes.Item(0).Value.Substring(attemptField.Attributes.Item(0).Value.Length - 3)
+                                                Dim zoneHours As Integer
+                                                Select Case zoneTag
                                                     Case Is = "CST"
-                                                        sudoHour = 14
+                                                        zoneHours = 14
                                                     Case Is = "EST"
-                                                        sudoHour = 13
+                                                        zoneHours = 13
                                                     Case Is = "EDT"
-                                                        sudoHour = 12
+                                                        zoneHours = 12
                                                     Case Is = "HKT"
-                                                        sudoHour = 0
+                                                        zoneHours = 0
                                                     Case Else
-                                                        sudoHour = 0
+                                                        zoneHours = 0
                                                 End Select
 
                                                 ' The DATEATTEMPTED value gets the same zone
                                                 ' handling as the override date above.
                                                 UpdatedDate = Replace(Replace(Replace(Replace(attemptField.Attributes.Item(0).Value, " HKT", ""), " EDT", ""), " CST", ""), " EST", "")
-                                                UpdatedDate = DateAdd("h", sudoHour, UpdatedDate)
+                                                UpdatedDate = DateAdd("h", zoneHours, UpdatedDate)
                                             End If
 
                                             ' A row is written when the current field has the same
