@@ -232,22 +232,22 @@ Partial Module solrazoLATool
         LastRow1 = LastRow1 - 1
         xmlDoc = Nothing
         If LastRow1 > 0 Then
-            Dim LastRow1VBA As Integer = 0
-            Dim pwerArray(9, 0) As Object
+            Dim LastRowKept As Integer = 0
+            Dim keptArray(9, 0) As Object
             For count = 0 To LastRow1 - 1 Step 1
                 ' Attempts that are "In Progress" or "Needs Grading" are dropped here; override
                 ' rows have an empty status, so they are always kept.
                 If gradeArray(7, count) <> "In Progress" And gradeArray(7, count) <> "Needs Grading" Then
-                    ReDim Preserve pwerArray(9, LastRow1VBA)
-                    For childrenRef1 = 0 To UBound(gradeArray, 1)
-                        pwerArray(childrenRef1, LastRow1VBA) = gradeArray(childrenRef1, count)
+                    ReDim Preserve keptArray(9, LastRowKept)
+                    For field = 0 To UBound(gradeArray, 1)
+                        keptArray(field, LastRowKept) = gradeArray(field, count)
                     Next
-                    LastRow1VBA = LastRow1VBA + 1
+                    LastRowKept = LastRowKept + 1
                 End If
             Next
             ' Columns A:J get only the kept rows, while U:AD below get every collected row,
             ' pending ones included.
-            If LastRow1VBA > 0 Then Globals.Application.ActiveSheet.range("A2:J" & LastRow1VBA + 1).value = Globals.Application.WorksheetFunction.Transpose(pwerArray)
+            If LastRowKept > 0 Then Globals.Application.ActiveSheet.range("A2:J" & LastRowKept + 1).value = Globals.Application.WorksheetFunction.Transpose(keptArray)
             Globals.Application.ActiveSheet.range("U2:AD" & LastRow1 + 1).value = Globals.Application.WorksheetFunction.Transpose(gradeArray)
             Globals.Application.ActiveSheet.range("G:G").NumberFormat = "yyyy-mm-dd hh:mm:ss"
             Globals.Application.ActiveSheet.range("AA:AA").NumberFormat = "yyyy-mm-dd hh:mm:ss"
