@@ -82,40 +82,40 @@ Partial Module solrazoLATool
         ' this is at least 1.
         Dim Data_q(4, (Application.WorksheetFunction.Sum(A_student) - 1)) As Object
 
-        Dim flag_data_q As Integer = 0
+        Dim count_data_q As Integer = 0
         For i = 0 To (A_count - 1)
             If A_student(i) = 1 And data_c(1, i) <> "no ID" Then
 
-                Data_q(0, flag_data_q) = data_c(0, i) 'ID
-                Data_q(1, flag_data_q) = data_c(1, i) 'name
-                Data_q(2, flag_data_q) = 0
+                Data_q(0, count_data_q) = data_c(0, i) 'ID
+                Data_q(1, count_data_q) = data_c(1, i) 'name
+                Data_q(2, count_data_q) = 0
                 '07.07
-                Data_q(3, flag_data_q) = data_c(5, i) 'Question Title
-                Data_q(4, flag_data_q) = "" 'Grade Date
+                Data_q(3, count_data_q) = data_c(5, i) 'Question Title
+                Data_q(4, count_data_q) = "" 'Grade Date
 
-                flag_data_q = flag_data_q + 1
+                count_data_q = count_data_q + 1
             End If
 
 
         Next
         'end 1
 
-        Dim msg2 As Object() = New Object(1) {}
+        Dim gradeAndDate As Object() = New Object(1) {}
 
-        For i = 0 To flag_data_q - 1
+        For i = 0 To count_data_q - 1
             ' finalgrade returns grade at index 0 and attempt date at index 1.
-            msg2 = finalgrade(data_c, Data_q, i)
+            gradeAndDate = finalgrade(data_c, Data_q, i)
             'for (grade, date)
-            Data_q(2, i) = msg2(0)
+            Data_q(2, i) = gradeAndDate(0)
 
-            Data_q(4, i) = msg2(1)
+            Data_q(4, i) = gradeAndDate(1)
 
         Next
         'end new
         '='++++++++++++++++++++++++++++++++++++++
         'to out put the table for student grade analysis
         '08-08
-        If flag_data_q > 0 Then Application.ActiveSheet.Range("L2:P" & (flag_data_q + 1)).value = Application.WorksheetFunction.Transpose(Data_q)
+        If count_data_q > 0 Then Application.ActiveSheet.Range("L2:P" & (count_data_q + 1)).value = Application.WorksheetFunction.Transpose(Data_q)
 
         'write the timing information on info_sheet.
         Dim infoSheetRef As Object = Application.Worksheets("Data_info")
