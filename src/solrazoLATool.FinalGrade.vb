@@ -43,7 +43,7 @@ Partial Module solrazoLATool
         A_student(0) = 1
 
         ' Transposed so data_c(0, i) is column A and data_c(1, i) column B of sheet row i + 2.
-        Dim data_r As Object(,) = Application.WorksheetFunction.Transpose(CType(Application.ActiveSheet.range("A2:J" & (A_count + 1)).value, Object(,)))
+        Dim data_r As Object(,) = Application.WorksheetFunction.Transpose(Application.ActiveSheet.range("A2:J" & (A_count + 1)).value)
 
         'cv 2-d of data
         Dim data_c(UBound(data_r, 1) - 1, UBound(data_r, 2) - 1) As Object
