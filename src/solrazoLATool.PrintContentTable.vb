@@ -101,7 +101,7 @@ Partial Module solrazoLATool
         Globals.Application.ActiveChart.ChartTitle.Delete()
         ' A bar chart draws its first category at the bottom, so reversing it puts the most-viewed
         ' item at the top.
-        Globals.Application.ActiveChart.Axes(1).ReversePlotOrder = True
+        Globals.Application.ActiveChart.Axes(XlAxisType.xlCategory).ReversePlotOrder = True
 
         ' bloc needed to remove background shapes from the charts
         Globals.Application.ActiveSheet.Shapes("folderAssess").Fill.Visible = False
