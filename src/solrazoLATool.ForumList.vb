@@ -44,10 +44,10 @@ Partial Module solrazoLATool
         End With
 
 
-        Dim temp_filename(,) As Object
-        ReDim temp_filename(UBound(filename_DF), 0)
-        Dim temp_confernce_ID(UBound(filename_DF), 0)
+        Dim temp_conference_ID(,) As Object
+        ReDim temp_conference_ID(UBound(filename_DF), 0)
         Dim temp_forum_ID(UBound(filename_DF), 0)
+        Dim temp_forum_title(UBound(filename_DF), 0)
 
 
         c_length = UBound(filename_DF)
@@ -62,9 +62,9 @@ Partial Module solrazoLATool
             root = CAPIXml.DocumentElement
             ' Each file needs at least two child elements, and the root and both children need at
             ' least one attribute.
-            temp_filename(n, 0) = root.ChildNodes.item(0).attributes.item(0).text
-            temp_confernce_ID(n, 0) = root.attributes.item(0).text
-            temp_forum_ID(n, 0) = root.ChildNodes.item(1).attributes.item(0).text
+            temp_conference_ID(n, 0) = root.ChildNodes.item(0).attributes.item(0).text
+            temp_forum_ID(n, 0) = root.attributes.item(0).text
+            temp_forum_title(n, 0) = root.ChildNodes.item(1).attributes.item(0).text
             CAPIXml = Nothing
         Next
 
@@ -72,9 +72,9 @@ Partial Module solrazoLATool
         With Globals.Application.ActiveSheet
             ' c_length now holds UBound, so UBound+1 rows are written. For example, 3 files give
             ' UBound 2, which fills D2:D4.
-            .Range("D2:D" & c_length + 2).value = temp_filename
-            .Range("E2:E" & c_length + 2).value = temp_confernce_ID
-            .Range("F2:F" & c_length + 2).value = temp_forum_ID
+            .Range("D2:D" & c_length + 2).value = temp_conference_ID
+            .Range("E2:E" & c_length + 2).value = temp_forum_ID
+            .Range("F2:F" & c_length + 2).value = temp_forum_title
         End With
 
 
