@@ -19,7 +19,7 @@ Partial Module solrazoLATool
         Dim lastrow As Integer = Application.WorksheetFunction.CountA(Application.ActiveSheet.range("B:B")) - 1
 
         Dim A2values(lastrow - 1, 0) As Object
-        Dim DEvalues(lastrow - 1, 1) As Object
+        Dim CDvalues(lastrow - 1, 1) As Object
         Dim OUvalues(lastrow - 1, 6) As Object
         Dim tempbasestr As String = frm.Label1.Text
 
@@ -27,8 +27,8 @@ Partial Module solrazoLATool
             A2values(i, 0) = "=INDEX(Data_df_byforum!G:G,MATCH(B" & i + 2 & ",Data_df_byforum!E:E,0))"
             ' Column C is filled only when O holds a number, that is, when the post falls in the
             ' whole period.
-            DEvalues(i, 0) = "=IF(COUNT(O" & i + 2 & "),E" & i + 2 & "&H" & i + 2 & ","""")"
-            DEvalues(i, 1) = "=INDEX(Data_df_byforum!H:H,MATCH(B" & i + 2 & ",Data_df_byforum!E:E,0))"
+            CDvalues(i, 0) = "=IF(COUNT(O" & i + 2 & "),E" & i + 2 & "&H" & i + 2 & ","""")"
+            CDvalues(i, 1) = "=INDEX(Data_df_byforum!H:H,MATCH(B" & i + 2 & ",Data_df_byforum!E:E,0))"
             ' Column O holds the post id only for published posts with non-empty text dated within
             ' B2..B5 on Data_df_bydate. Columns P, Q and R apply the same test to each third. The
             ' bounds are inclusive, so a post exactly on B3 or B4 counts in two thirds.
@@ -74,7 +74,7 @@ Partial Module solrazoLATool
         Next i
         With Application.ActiveSheet
             .Range("A2:A" & lastrow + 1).value = A2values
-            .Range("C2:D" & lastrow + 1).value = DEvalues
+            .Range("C2:D" & lastrow + 1).value = CDvalues
             .Range("O2:U" & lastrow + 1).value = OUvalues
             .Range("S2:S" & lastrow + 1).NumberFormat = "yyyy-mm-dd"
             .Range("U2:Y" & lastrow + 1).NumberFormat = "0"
@@ -118,26 +118,26 @@ Partial Module solrazoLATool
         End With
 
         lastrow = Application.ActiveSheet.Range("B6").Value
-        Dim DEvalues(lastrow, 0) As Object
-        Dim EFvalues(lastrow, 0) As Object
-        Dim GHvalues(lastrow, 0) As Object
-        Dim IJvalues(lastrow, 0) As Object
+        Dim Dvalues(lastrow, 0) As Object
+        Dim Evalues(lastrow, 0) As Object
+        Dim Gvalues(lastrow, 0) As Object
+        Dim Hvalues(lastrow, 0) As Object
         If lastrow >= 0 Then
             For i = 0 To lastrow
-                DEvalues(i, 0) = "=int(B2)+" & CStr(i)
+                Dvalues(i, 0) = "=int(B2)+" & CStr(i)
                 ' Only posts whose column S is this day and whose column O holds an id are
                 ' counted.
-                EFvalues(i, 0) = "=COUNTIFS(Data_df_bypost!S:S,D" & i + 2 & ",Data_df_bypost!O:O,"">=1"")"
-                GHvalues(i, 0) = "=IF(AND(B2<=D2+1,B5>=D" & i + 2 & "-1),D" & i + 2 & ",NA())"
-                IJvalues(i, 0) = "=IF(AND(B2<=D2+1,B5>=D" & i + 2 & "-1),E" & i + 2 & ",NA())"
+                Evalues(i, 0) = "=COUNTIFS(Data_df_bypost!S:S,D" & i + 2 & ",Data_df_bypost!O:O,"">=1"")"
+                Gvalues(i, 0) = "=IF(AND(B2<=D2+1,B5>=D" & i + 2 & "-1),D" & i + 2 & ",NA())"
+                Hvalues(i, 0) = "=IF(AND(B2<=D2+1,B5>=D" & i + 2 & "-1),E" & i + 2 & ",NA())"
             Next i
         End If
 
         With Application.ActiveSheet
-            .Range("D2:D" & lastrow + 2) = DEvalues
-            .Range("E2:E" & lastrow + 2) = EFvalues
-            .Range("G2:G" & lastrow + 2) = GHvalues
-            .Range("H2:H" & lastrow + 2) = IJvalues
+            .Range("D2:D" & lastrow + 2) = Dvalues
+            .Range("E2:E" & lastrow + 2) = Evalues
+            .Range("G2:G" & lastrow + 2) = Gvalues
+            .Range("H2:H" & lastrow + 2) = Hvalues
 
             .Range("D2:D" & lastrow + 2).NumberFormat = "yyyy-mm-dd"
             .Range("G2:G" & lastrow + 2).NumberFormat = "yyyy-mm-dd"
