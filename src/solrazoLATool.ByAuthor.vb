@@ -14,7 +14,7 @@ Partial Module solrazoLATool
         t_g2u1 = Globals.Application.WorksheetFunction.CountA(Globals.Application.ActiveSheet.range("G:G")) - 1
 
         If t_g2u1 > 0 Then
-            d_nframe2 = Globals.Application.ActiveSheet.Range("F2:G" + CType(t_g2u1 + 1, String)).Value
+            d_nframe2 = Globals.Application.ActiveSheet.Range("F2:G" & t_g2u1 + 1).Value
         End If
         'get user table
         Dim d_u As Integer
@@ -24,7 +24,7 @@ Partial Module solrazoLATool
             MsgBox("No user is found.")
             Exit Sub
         Else
-            d_nframe = Globals.Application.Worksheets("Data_userTable").Range("A2:E" + CType(d_u + 1, String)).Value
+            d_nframe = Globals.Application.Worksheets("Data_userTable").Range("A2:E" & d_u + 1).Value
 
             'get discussion forum information that students have take(take the post records in cluded in data file into consideration)
             Dim all_f As Integer, all_nframe As Object(,)
@@ -35,7 +35,7 @@ Partial Module solrazoLATool
                 MsgBox("No discussion forum is found.")
                 Exit Sub
             Else
-                all_nframe = Globals.Application.ActiveSheet.Range("D2:I" + CType(all_f + 1, String)).value
+                all_nframe = Globals.Application.ActiveSheet.Range("D2:I" & all_f + 1).value
                 d_nfR = 0
                 'write the title
                 Dim k As Object
@@ -74,7 +74,7 @@ Partial Module solrazoLATool
                                 d_narr(4, i0) = all_nframe(i + 1, 3)
                                 ' Forum name & author NetID is the key that columns M to Z match
                                 ' on. MATCH returns only the first row for a duplicate key.
-                                d_narr(6, i0) = "=E" & (i0 + 2).ToString & "&" & "F" & (i0 + 2).ToString
+                                d_narr(6, i0) = "=E" & i0 + 2 & "&" & "F" & i0 + 2
                                 ' Column H counts this author's posts in this forum where O >= 1.
                                 ' The next three count flags P, Q and R for the beginning, middle
                                 ' and end.
@@ -102,7 +102,7 @@ Partial Module solrazoLATool
                                         d_narr(1, i0) = all_nframe(i + 1, 2)
                                         d_narr(3, i0) = "=INDEX(Data_df_byforum!H:H,MATCH(B" & i0 + 2 & ",Data_df_byforum!E:E,0))"
                                         d_narr(4, i0) = all_nframe(i + 1, 3)
-                                        d_narr(6, i0) = "=E" & (i0 + 2).ToString & "&" & "F" & (i0 + 2).ToString
+                                        d_narr(6, i0) = "=E" & i0 + 2 & "&" & "F" & i0 + 2
                                         d_narr(7, i0) = "=COUNTIFS(" & "Data_df_bypost!B:B,B" & i0 + 2 & ",Data_df_bypost!H:H,F" & i0 + 2 & ",Data_df_bypost!O:O," & Chr(34) & ">=1" & Chr(34) & ")"
                                         d_narr(8, i0) = "=COUNTIFS(" & "Data_df_bypost!B:B,B" & i0 + 2 & ",Data_df_bypost!H:H,F" & i0 + 2 & ",Data_df_bypost!P:P," & Chr(34) & ">=1" & Chr(34) & ")"
                                         d_narr(9, i0) = "=COUNTIFS(" & "Data_df_bypost!B:B,B" & i0 + 2 & ",Data_df_bypost!H:H,F" & i0 + 2 & ",Data_df_bypost!Q:Q," & Chr(34) & ">=1" & Chr(34) & ")"
@@ -154,8 +154,8 @@ Partial Module solrazoLATool
                     If Globals.Application.ActiveSheet.range("R" & i + 2).value > 0 Then
                         ' MIN(IF(...)) over whole columns has to be entered as an array formula.
                         ' Otherwise it evaluates a single row.
-                        Globals.Application.ActiveSheet.range("S" & i + 2).FormulaArray = "=MIN(IF(Data_df_bypost!C:C=O" + (i + 2).ToString + ",Data_df_bypost!S:S))"
-                        Globals.Application.ActiveSheet.range("T" & i + 2).FormulaArray = "=MAX(IF(Data_df_bypost!C:C=O" + (i + 2).ToString + ",Data_df_bypost!S:S))"
+                        Globals.Application.ActiveSheet.range("S" & i + 2).FormulaArray = "=MIN(IF(Data_df_bypost!C:C=O" & i + 2 & ",Data_df_bypost!S:S))"
+                        Globals.Application.ActiveSheet.range("T" & i + 2).FormulaArray = "=MAX(IF(Data_df_bypost!C:C=O" & i + 2 & ",Data_df_bypost!S:S))"
                     Else
                         Globals.Application.ActiveSheet.range("S" & i + 2).value = "0"
                         Globals.Application.ActiveSheet.range("T" & i + 2).value = "0"
@@ -236,7 +236,7 @@ Partial Module solrazoLATool
                     Globals.Application.ActiveSheet.Range(ColumnLetter(stRowNo2 + 1) & "1").Value = Globals.Application.Worksheets("Data_df_bydate").Range("D2").value
                     Globals.Application.ActiveSheet.Range(ColumnLetter(stRowNo2 + 1 + 2) & "1").Value = Globals.Application.ActiveSheet.Range(ColumnLetter(stRowNo2 + 1) & "1").Value
                 Else
-                    d_dates = Globals.Application.Worksheets("Data_df_bydate").Range("D2:D" & CStr(d_nD + 2)).value
+                    d_dates = Globals.Application.Worksheets("Data_df_bydate").Range("D2:D" & d_nD + 2).value
                     Globals.Application.ActiveSheet.Range(ColumnLetter(stRowNo2 + 1) & "1:" & ColumnLetter(stRowNo2 + d_nD + 1) & "1").value = Globals.Application.WorksheetFunction.Transpose(d_dates)
                     Globals.Application.ActiveSheet.Range(ColumnLetter(stRowNo2 + d_nD + 3) & "1:" & ColumnLetter(stRowNo2 + d_nD + d_nD + 3) & "1") = Globals.Application.WorksheetFunction.Transpose(d_dates)
                 End If
@@ -297,7 +297,7 @@ Partial Module solrazoLATool
 
                 With Globals.Application.Worksheets("Data_info")
                     i = Globals.Application.WorksheetFunction.CountA(.range("A:A")) + 1
-                    .Range("A" & i & ":B" & i).Value = New String() {System.Reflection.MethodBase.GetCurrentMethod().Name.ToString, (DateTime.Now - tt).ToString("hh\:mm\:ss")}
+                    .Range("A" & i & ":B" & i).Value = New String() {System.Reflection.MethodBase.GetCurrentMethod().Name, (DateTime.Now - tt).ToString("hh\:mm\:ss")}
                 End With
             End If
         End If
