@@ -296,7 +296,7 @@ Partial Module solrazoLATool
             ii = Application.WorksheetFunction.CountA(.range("A:A")) + 1
             ' The backslashes escape the colons in the TimeSpan format. "hh" shows only the hours
             ' part, so any whole days of elapsed time are left out.
-            .Range("A" & CStr(ii) & ":B" & CStr(ii)).Value = {System.Reflection.MethodInfo.GetCurrentMethod.Name, (Date.Now - startime).ToString("hh\:mm\:ss")}
+            .Range("A" & ii & ":B" & ii).Value = {System.Reflection.MethodInfo.GetCurrentMethod.Name, (Date.Now - startime).ToString("hh\:mm\:ss")}
         End With
     End Sub
 

@@ -124,7 +124,7 @@ Partial Module solrazoLATool
         Dim Hvalues(lastrow, 0) As Object
         If lastrow >= 0 Then
             For i = 0 To lastrow
-                Dvalues(i, 0) = "=int(B2)+" & CStr(i)
+                Dvalues(i, 0) = "=int(B2)+" & i
                 ' Only posts whose column S is this day and whose column O holds an id are
                 ' counted.
                 Evalues(i, 0) = "=COUNTIFS(Data_df_bypost!S:S,D" & i + 2 & ",Data_df_bypost!O:O,"">=1"")"
