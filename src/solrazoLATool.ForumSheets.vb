@@ -17,7 +17,7 @@ Partial Module solrazoLATool
     ''' </summary>
     Sub step_3_1_2_creatingsheet3()
         ' Taken first so that the logged duration covers sheet creation as well as formatting.
-        Dim startime As DateTime = DateTime.Now
+        Dim startTime As DateTime = DateTime.Now
         Dim ss As Object() = {"Data_df_byforum", "Data_df_bypost", "Data_df_bydate", "Data_df_byauthor", "Data_group", "DiscussionForum"}
         Dim hh As Object()
         Dim ww As Object()
@@ -296,7 +296,7 @@ Partial Module solrazoLATool
             ii = Application.WorksheetFunction.CountA(.range("A:A")) + 1
             ' The backslashes escape the colons in the TimeSpan format. "hh" shows only the hours
             ' part, so any whole days of elapsed time are left out.
-            .Range("A" & ii & ":B" & ii).Value = {System.Reflection.MethodInfo.GetCurrentMethod.Name, (Date.Now - startime).ToString("hh\:mm\:ss")}
+            .Range("A" & ii & ":B" & ii).Value = {System.Reflection.MethodInfo.GetCurrentMethod.Name, (Date.Now - startTime).ToString("hh\:mm\:ss")}
         End With
     End Sub
 
