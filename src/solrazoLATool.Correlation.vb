@@ -215,8 +215,8 @@ Partial Module solrazoLATool
         ' Next free row in Data_info. This is correct only while column A has no gaps; four
         ' entries give row 5.
         Dim numRecord2 As Integer = Globals.Application.WorksheetFunction.CountA(Globals.Application.Worksheets("Data_info").range("A:A")) + 1
-        Dim timeFine As Date = DateTime.Now
-        Dim interval As TimeSpan = timeFine - timeStart
+        Dim timeEnd As Date = DateTime.Now
+        Dim interval As TimeSpan = timeEnd - timeStart
         Globals.Application.Worksheets("Data_info").Range("A" & numRecord2 & ":B" & numRecord2).Value = New String() {System.Reflection.MethodBase.GetCurrentMethod().Name, interval.ToString("hh\:mm\:ss")}
 
     End Sub
