@@ -76,8 +76,7 @@ Partial Module solrazoLATool
                 Dim tmpFormula As String = "CORREL(" & range_X & "," & range_Y & ")"
                 ' Leaves the cell blank wherever CORREL returns an error, such as #DIV/0! from a
                 ' constant column.
-                Dim IfErrorTMP = "=IFERROR(" & tmpFormula & ", """" )"
-                valuesArray(i - 1, j - 1) = IfErrorTMP
+                valuesArray(i - 1, j - 1) = "=IFERROR(" & tmpFormula & ", """" )"
             Next
         Next
 
