@@ -12,10 +12,10 @@ Partial Module solrazoLATool
                                             "Discussion forum ID", "Discussion forum title", "Number of students", "Forum Post count", "Last post date in the forum"}
 
         Dim df_count As Integer = Application.WorksheetFunction.CountA(Application.ActiveSheet.range("A:A")) - 1
-        Dim user_count As Integer = Application.WorksheetFunction.CountA(Application.ActiveSheet.range("E:E")) - 1
+        Dim forum_count As Integer = Application.WorksheetFunction.CountA(Application.ActiveSheet.range("E:E")) - 1
 
         Dim str_array(0 To df_count - 1, 1) As Object
-        Dim user_dfid_array(0 To user_count - 1, 2) As Object
+        Dim forum_group_array(0 To forum_count - 1, 2) As Object
         str_array = Application.ActiveSheet.range("A2:B" & df_count + 1).value
         Dim i As Integer
 
@@ -25,14 +25,14 @@ Partial Module solrazoLATool
             End If
         Next i
 
-        For i = 0 To user_count - 1
-            user_dfid_array(i, 0) = "=INDEX(B:B,MATCH(D" & (i + 2) & ",A:A,0))"
-            user_dfid_array(i, 1) = Replace("=IF(G##<>""-"",IF(ISNA(INDEX(Data_group!B:B,MATCH(G##,Data_group!A:A,0))),G##,INDEX(Data_group!B:B,MATCH(G##,Data_group!A:A,0))),G##)", "##", i + 2)
-            user_dfid_array(i, 2) = Replace("=IF(G##<>""-"",IF(ISNA(INDEX(Data_group!C:C,MATCH(G##,Data_group!A:A,0))),0,INDEX(Data_group!C:C,MATCH(G##,Data_group!A:A,0))),COUNTA(Data_userTable!A:A)-1)", "##", i + 2)
+        For i = 0 To forum_count - 1
+            forum_group_array(i, 0) = "=INDEX(B:B,MATCH(D" & (i + 2) & ",A:A,0))"
+            forum_group_array(i, 1) = Replace("=IF(G##<>""-"",IF(ISNA(INDEX(Data_group!B:B,MATCH(G##,Data_group!A:A,0))),G##,INDEX(Data_group!B:B,MATCH(G##,Data_group!A:A,0))),G##)", "##", i + 2)
+            forum_group_array(i, 2) = Replace("=IF(G##<>""-"",IF(ISNA(INDEX(Data_group!C:C,MATCH(G##,Data_group!A:A,0))),0,INDEX(Data_group!C:C,MATCH(G##,Data_group!A:A,0))),COUNTA(Data_userTable!A:A)-1)", "##", i + 2)
         Next i
 
         With Application.ActiveSheet
-            .Range("G2:I" & user_count + 1).value = user_dfid_array
+            .Range("G2:I" & forum_count + 1).value = forum_group_array
         End With
 
         Dim sumterm As Integer = Application.WorksheetFunction.CountA(Application.Worksheets("Data_info").range("A:A")) + 1      'by_code
