@@ -35,12 +35,12 @@ Partial Module solrazoLATool
             .Range("G2:I" & forum_count + 1).value = forum_group_array
         End With
 
-        Dim sumterm As Integer = Application.WorksheetFunction.CountA(Application.Worksheets("Data_info").range("A:A")) + 1      'by_code
+        Dim info_row As Integer = Application.WorksheetFunction.CountA(Application.Worksheets("Data_info").range("A:A")) + 1      'by_code
 
         Dim endtime As DateTime = DateTime.Now
         Dim span As TimeSpan = endtime - starttime
 
-        Application.Worksheets("Data_info").Range("A" & sumterm & ":B" & sumterm).Value = {System.Reflection.MethodBase.GetCurrentMethod().Name, span.ToString("hh\:mm\:ss")}
+        Application.Worksheets("Data_info").Range("A" & info_row & ":B" & info_row).Value = {System.Reflection.MethodBase.GetCurrentMethod().Name, span.ToString("hh\:mm\:ss")}
     End Sub
     '20150702step_3_3_4_DF_byforum end
 
@@ -65,12 +65,12 @@ Partial Module solrazoLATool
             .Range("C" & defined_row + 5).Value = Application.Worksheets("DiscussionForum").Range("C" & defined_row + 5).Value
         End With
 
-        Dim sumterm As Integer = Application.WorksheetFunction.CountA(Application.Worksheets("Data_info").range("A:A")) + 1      'by_code
+        Dim info_row As Integer = Application.WorksheetFunction.CountA(Application.Worksheets("Data_info").range("A:A")) + 1      'by_code
 
         Dim endtime As DateTime = DateTime.Now
         Dim span As TimeSpan = endtime - starttime
 
-        Application.Worksheets("Data_info").Range("A" & sumterm & ":B" & sumterm).Value = {System.Reflection.MethodBase.GetCurrentMethod().Name, span.ToString("hh\:mm\:ss")}
+        Application.Worksheets("Data_info").Range("A" & info_row & ":B" & info_row).Value = {System.Reflection.MethodBase.GetCurrentMethod().Name, span.ToString("hh\:mm\:ss")}
     End Sub
     '15012103step_3_3_5_DiscussionForum end
 
