@@ -229,24 +229,24 @@ Partial Module solrazoLATool
                 a_sheet = Nothing
 
                 'add forumCounting information which can be used to check data_proc
-                Dim stRowNo2, d_nD As Integer, d_dates As Object(,)
+                Dim stColNo, d_nD As Integer, d_dates As Object(,)
                 d_nD = CInt(Globals.Application.Worksheets("Data_df_bydate").Range("B6").value)
-                stRowNo2 = Globals.Application.ActiveSheet.Range("AJ1").column
+                stColNo = Globals.Application.ActiveSheet.Range("AJ1").column
                 If d_nD = 0 Then
-                    Globals.Application.ActiveSheet.Range(ColumnLetter(stRowNo2 + 1) & "1").Value = Globals.Application.Worksheets("Data_df_bydate").Range("D2").value
-                    Globals.Application.ActiveSheet.Range(ColumnLetter(stRowNo2 + 1 + 2) & "1").Value = Globals.Application.ActiveSheet.Range(ColumnLetter(stRowNo2 + 1) & "1").Value
+                    Globals.Application.ActiveSheet.Range(ColumnLetter(stColNo + 1) & "1").Value = Globals.Application.Worksheets("Data_df_bydate").Range("D2").value
+                    Globals.Application.ActiveSheet.Range(ColumnLetter(stColNo + 1 + 2) & "1").Value = Globals.Application.ActiveSheet.Range(ColumnLetter(stColNo + 1) & "1").Value
                 Else
                     d_dates = Globals.Application.Worksheets("Data_df_bydate").Range("D2:D" & d_nD + 2).value
-                    Globals.Application.ActiveSheet.Range(ColumnLetter(stRowNo2 + 1) & "1:" & ColumnLetter(stRowNo2 + d_nD + 1) & "1").value = Globals.Application.WorksheetFunction.Transpose(d_dates)
-                    Globals.Application.ActiveSheet.Range(ColumnLetter(stRowNo2 + d_nD + 3) & "1:" & ColumnLetter(stRowNo2 + d_nD + d_nD + 3) & "1") = Globals.Application.WorksheetFunction.Transpose(d_dates)
+                    Globals.Application.ActiveSheet.Range(ColumnLetter(stColNo + 1) & "1:" & ColumnLetter(stColNo + d_nD + 1) & "1").value = Globals.Application.WorksheetFunction.Transpose(d_dates)
+                    Globals.Application.ActiveSheet.Range(ColumnLetter(stColNo + d_nD + 3) & "1:" & ColumnLetter(stColNo + d_nD + d_nD + 3) & "1") = Globals.Application.WorksheetFunction.Transpose(d_dates)
                 End If
                 Dim arr1(d_nfR - 1, d_nD), arr2(d_nfR - 1, d_nD) As Object
                 Dim i2, i5 As Integer
                 For i2 = 0 To d_nD
                     For i5 = 0 To d_nfR - 1
-                        arr1(i5, i2) = "=COUNTIFS(Data_df_bypost!$C:$C,$O" & i5 + 2 & ",Data_df_bypost!$S:$S," & ColumnLetter(stRowNo2 + 1 + i2) & "$1)"
-                        Dim s_cond As String = ColumnLetter(stRowNo2 + i2 + 1) & i5 + 2 & "=0"
-                        Dim s_share As String = "SUMIFS(Data_df_bypost!$T:$T,Data_df_bypost!$S:$S," & ColumnLetter(stRowNo2 + i2 + 1) & "$1,Data_df_bypost!$C:$C,$O" & i5 + 2 & ")/" & ColumnLetter(stRowNo2 + i2 + 1) & i5 + 2
+                        arr1(i5, i2) = "=COUNTIFS(Data_df_bypost!$C:$C,$O" & i5 + 2 & ",Data_df_bypost!$S:$S," & ColumnLetter(stColNo + 1 + i2) & "$1)"
+                        Dim s_cond As String = ColumnLetter(stColNo + i2 + 1) & i5 + 2 & "=0"
+                        Dim s_share As String = "SUMIFS(Data_df_bypost!$T:$T,Data_df_bypost!$S:$S," & ColumnLetter(stColNo + i2 + 1) & "$1,Data_df_bypost!$C:$C,$O" & i5 + 2 & ")/" & ColumnLetter(stColNo + i2 + 1) & i5 + 2
                         ' The condition reads this author's count cell for the same date, so the
                         ' SUMIFS of T is divided only by a non-zero count.
                         arr2(i5, i2) = "=If(" & s_cond & ",0," & s_share & ")"
@@ -290,9 +290,9 @@ Partial Module solrazoLATool
                     frm.Update()
                 Next
                 Dim targetR1, targetR2 As String
-                targetR1 = ColumnLetter(stRowNo2 + 1) & "2:" & ColumnLetter(stRowNo2 + d_nD + 1) & 1 + d_nfR
+                targetR1 = ColumnLetter(stColNo + 1) & "2:" & ColumnLetter(stColNo + d_nD + 1) & 1 + d_nfR
                 Globals.Application.ActiveSheet.Range(targetR1).value = arr1
-                targetR2 = ColumnLetter(stRowNo2 + d_nD + 3) & "2:" & ColumnLetter(stRowNo2 + d_nD + d_nD + 3) & 1 + d_nfR
+                targetR2 = ColumnLetter(stColNo + d_nD + 3) & "2:" & ColumnLetter(stColNo + d_nD + d_nD + 3) & 1 + d_nfR
                 Globals.Application.ActiveSheet.Range(targetR2).value = arr2
 
                 With Globals.Application.Worksheets("Data_info")
