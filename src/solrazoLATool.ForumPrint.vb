@@ -21,13 +21,13 @@ Partial Module solrazoLATool
         ' The chart is inset 2 points on each side of the block from F3 to the top-left of K14, so
         ' width and height shrink by 4.
         Globals.Application.ActiveSheet.Shapes.AddChart(XlChartType.xlLineMarkers, sel_left + 2, sel_top + 2, sel_right - sel_left - 4, sel_bottom - sel_top - 4).select
-        ' The source rows run from G2 to H(dates + 2). The 2 plots series by columns.
-        CType(Globals.Application.ActiveChart, Excel.Chart).SetSourceData(Globals.Application.Worksheets("Data_df_bydate").Range("G2: H" & dates + 2), 2)
+        ' The source rows run from G2 to H(dates + 2), with one series per column.
+        Globals.Application.ActiveChart.SetSourceData(Globals.Application.Worksheets("Data_df_bydate").Range("G2: H" & dates + 2), XlRowCol.xlColumns)
         With Globals.Application.ActiveChart
             .Parent.Name = "ADB_chart"
             .Legend.Delete()
         End With
-        Dim chart_1_vaxis As Excel.Axis = CType(Globals.Application.ActiveChart, Excel.Chart).Axes(XlAxisType.xlValue, XlAxisGroup.xlPrimary)
+        Dim chart_1_vaxis As Excel.Axis = Globals.Application.ActiveChart.Axes(XlAxisType.xlValue, XlAxisGroup.xlPrimary)
         chart_1_vaxis.HasTitle = True
         chart_1_vaxis.AxisTitle.Text = "Number of posts"
         '=============================================================table 1================================================================
