@@ -73,12 +73,12 @@ Partial Module solrazoLATool
         Globals.Application.ActiveSheet.range("N" & (14 + top) & ":" & "R" & forum_post + 14 + top - 1).value = forum_array
         '======================================================start to create graphs for the first time===========================================================
         Dim datesheets_column As Integer = Globals.Application.ActiveSheet.range("AK" & top).column
-        ' str3 spans dates + 1 columns starting at AK (column 37), and str4 starts one blank
-        ' column after it. With dates = 30, str3 covers columns 37 to 67 and str4 covers columns
-        ' 69 to 99. Both span rows top - 1 to author_post + top - 2.
-        Dim str3 As String = ColumnLetter(datesheets_column) & top - 1 & ":" & ColumnLetter(datesheets_column + dates) & author_post + top - 2
-        Dim str4 As String = ColumnLetter(datesheets_column + dates + 2) & top - 1 & ":" & ColumnLetter(datesheets_column + dates + dates + 2) & author_post + top - 2
-        setStyle_Discussion(author_post, forum_post, str3, str4, top)
+        ' posts_block spans dates + 1 columns starting at AK (column 37), and words_block starts
+        ' one blank column after it. With dates = 30, posts_block covers columns 37 to 67 and
+        ' words_block covers columns 69 to 99. Both span rows top - 1 to author_post + top - 2.
+        Dim posts_block As String = ColumnLetter(datesheets_column) & top - 1 & ":" & ColumnLetter(datesheets_column + dates) & author_post + top - 2
+        Dim words_block As String = ColumnLetter(datesheets_column + dates + 2) & top - 1 & ":" & ColumnLetter(datesheets_column + dates + dates + 2) & author_post + top - 2
+        setStyle_Discussion(author_post, forum_post, posts_block, words_block, top)
         '=================================================setting cell format===============================
         With Globals.Application.ActiveSheet
             .Range("H" & (14 + top) & ":" & "I" & 14 + top - 1 + author_post).NumberFormat = "yyyy-mm-dd"
