@@ -92,12 +92,12 @@ Partial Module solrazoLATool
         With Globals.Application.Worksheets("Data_info")
             ' Adding one to the count of column A gives the next free row, as long as column A is
             ' filled without gaps from row 1.
-            Dim occupied_rows As Integer = Globals.Application.WorksheetFunction.CountA(.range("A:A")) + 1
+            Dim next_row As Integer = Globals.Application.WorksheetFunction.CountA(.range("A:A")) + 1
             Dim end_time As Date = Date.Now()
             Dim period As TimeSpan = end_time - start_time
             ' The colons are escaped because TimeSpan custom formats require it. "hh" keeps only
             ' the hours part, so whole days are dropped.
-            .Range("A" & occupied_rows & ":B" & occupied_rows).Value = New String() {Reflection.MethodBase.GetCurrentMethod().Name, period.ToString("hh\:mm\:ss")}
+            .Range("A" & next_row & ":B" & next_row).Value = New String() {Reflection.MethodBase.GetCurrentMethod().Name, period.ToString("hh\:mm\:ss")}
         End With
     End Sub
 
