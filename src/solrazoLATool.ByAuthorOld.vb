@@ -207,26 +207,26 @@ Partial Module solrazoLATool
             .Range("AE2:AI" & total_num_authorPost + 1).value = arr3
         End With
 
-        ' B6 sets the date count: the date header takes firstpost+1 dates from D2 downward. When
+        ' B6 sets the date count: the date header takes dates+1 entries from D2 downward. When
         ' it is 0, a single date is written.
-        Dim firstpost As Integer = Application.Worksheets("Data_df_bydate").Range("B6").value
+        Dim dates As Integer = Application.Worksheets("Data_df_bydate").Range("B6").value
 
         Dim col As Integer = Application.ActiveSheet.Range("AJ1").column
-        If firstpost = 0 Then
+        If dates = 0 Then
             Application.ActiveSheet.Range(ColumnLetter(col + 1) & "1").Value = Application.Worksheets("Data_df_bydate").Range("D2").value
             Application.ActiveSheet.Range(ColumnLetter(col + 1 + 2) & "1").Value = Application.ActiveSheet.Range(ColumnLetter(col + 1) & "1").Value
         Else
-            Dim tmpArray1(,) As Object = Application.Worksheets("Data_df_bydate").Range("D2:D" & firstpost + 2).value
-            Application.ActiveSheet.Range(ColumnLetter(col + 1) & "1:" & ColumnLetter(col + firstpost + 1) & "1").value = Application.WorksheetFunction.Transpose(tmpArray1)
-            ' The second block starts firstpost+2 columns after the first, leaving one blank
-            ' column. For example, firstpost=3 puts counts in AK:AN and averages in AP:AS.
-            Application.ActiveSheet.Range(ColumnLetter(col + firstpost + 3) & "1:" & ColumnLetter(col + firstpost + firstpost + 3) & "1") = Application.WorksheetFunction.Transpose(tmpArray1)
+            Dim tmpArray1(,) As Object = Application.Worksheets("Data_df_bydate").Range("D2:D" & dates + 2).value
+            Application.ActiveSheet.Range(ColumnLetter(col + 1) & "1:" & ColumnLetter(col + dates + 1) & "1").value = Application.WorksheetFunction.Transpose(tmpArray1)
+            ' The second block starts dates+2 columns after the first, leaving one blank
+            ' column. For example, dates=3 puts counts in AK:AN and averages in AP:AS.
+            Application.ActiveSheet.Range(ColumnLetter(col + dates + 3) & "1:" & ColumnLetter(col + dates + dates + 3) & "1") = Application.WorksheetFunction.Transpose(tmpArray1)
         End If
 
-        ' Both arrays have firstpost+1 columns, one for each date in the header.
-        Dim resArr4(total_num_authorPost - 1, firstpost), resArr5(total_num_authorPost - 1, firstpost) As Object
+        ' Both arrays have dates+1 columns, one for each date in the header.
+        Dim resArr4(total_num_authorPost - 1, dates), resArr5(total_num_authorPost - 1, dates) As Object
 
-        For j As Integer = 0 To firstpost
+        For j As Integer = 0 To dates
             For i As Double = 0 To total_num_authorPost - 1
                 resArr4(i, j) = "=COUNTIFS(Data_df_bypost!$C:$C,$O" & i + 2 & ",Data_df_bypost!$S:$S," & ColumnLetter(col + 1 + j) & "$1)"
 
@@ -255,11 +255,11 @@ Partial Module solrazoLATool
         Next
 
 
-        Dim rng2 As String = ColumnLetter(col + 1) & "2:" & ColumnLetter(col + firstpost + 1) & 1 + total_num_authorPost
+        Dim rng2 As String = ColumnLetter(col + 1) & "2:" & ColumnLetter(col + dates + 1) & 1 + total_num_authorPost
 
         Application.ActiveSheet.Range(rng2).value = resArr4
 
-        Dim rng3 As String = ColumnLetter(col + firstpost + 3) & "2:" & ColumnLetter(col + firstpost + firstpost + 3) & 1 + total_num_authorPost
+        Dim rng3 As String = ColumnLetter(col + dates + 3) & "2:" & ColumnLetter(col + dates + dates + 3) & 1 + total_num_authorPost
 
         Application.ActiveSheet.Range(rng3).value = resArr5
 
