@@ -19,7 +19,7 @@ Partial Module solrazoLATool
         Dim topicinfo(0 To Lrow - 1, 0 To 3) As Object
         Dim progressbartext As String = ""
         ' Captured once, so each pass replaces the dots instead of appending them.
-        Dim actext = frm.Label1.Text
+        Dim basetext = frm.Label1.Text
 
         For i = 0 To Lrow - 1
             topicAS(i, 0) = "=COUNTIFS(Data_df_bypost!B:B,Data_df_byforum!E" & i + 2 & ",Data_df_bypost!O:O,"">= 1"")"
@@ -43,7 +43,7 @@ Partial Module solrazoLATool
                 Case 8 : progressbartext = "........"
                 Case 9 : progressbartext = "........."
             End Select
-            frm.Label1.Text = actext + progressbartext
+            frm.Label1.Text = basetext + progressbartext
             frm.Update()
         Next
         With Globals.Application.ActiveSheet
