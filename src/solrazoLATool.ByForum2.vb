@@ -15,14 +15,14 @@ Partial Module solrazoLATool
         Globals.Application.Worksheets("Data_df_byforum").select()
         'progress bar
         Dim Lrow As Integer = Globals.Application.WorksheetFunction.CountA(Globals.Application.ActiveSheet.range("E:E")) - 1
-        Dim topicAS(0 To Lrow - 1, 0) As Object
+        Dim topicposts(0 To Lrow - 1, 0) As Object
         Dim topicinfo(0 To Lrow - 1, 0 To 3) As Object
         Dim progressbartext As String = ""
         ' Captured once, so each pass replaces the dots instead of appending them.
         Dim basetext = frm.Label1.Text
 
         For i = 0 To Lrow - 1
-            topicAS(i, 0) = "=COUNTIFS(Data_df_bypost!B:B,Data_df_byforum!E" & i + 2 & ",Data_df_bypost!O:O,"">= 1"")"
+            topicposts(i, 0) = "=COUNTIFS(Data_df_bypost!B:B,Data_df_byforum!E" & i + 2 & ",Data_df_bypost!O:O,"">= 1"")"
 
             ' Ranks topics by their J count, highest first: row 2 takes the 1st largest, row 3 the
             ' 2nd, and so on. The COUNTIF skips topics already listed above in L, so tied counts
@@ -47,7 +47,7 @@ Partial Module solrazoLATool
             frm.Update()
         Next
         With Globals.Application.ActiveSheet
-            .range("J2:J" & Lrow + 1).value = topicAS
+            .range("J2:J" & Lrow + 1).value = topicposts
             .range("L2:O" & Lrow + 1).value = topicinfo
         End With
 
