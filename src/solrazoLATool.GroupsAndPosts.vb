@@ -11,10 +11,10 @@ Partial Module solrazoLATool
 
         ' Roles come from Data_userTable, whose E holds the course membership id and D the role,
         ' as checkrole reads them.
-        Dim d_u As Integer = Globals.Application.WorksheetFunction.CountA(Globals.Application.Worksheets("Data_userTable").range("A:A")) - 1
+        Dim n_user As Integer = Globals.Application.WorksheetFunction.CountA(Globals.Application.Worksheets("Data_userTable").range("A:A")) - 1
         Dim userTable As Object(,) = Nothing
-        If d_u > 0 Then
-            userTable = Globals.Application.Worksheets("Data_userTable").Range("A2:E" & d_u + 1).Value
+        If n_user > 0 Then
+            userTable = Globals.Application.Worksheets("Data_userTable").Range("A2:E" & n_user + 1).Value
         End If
 
         Globals.Application.Worksheets("Data_group").Select()
@@ -78,7 +78,7 @@ Partial Module solrazoLATool
             ' of students is the number of rows of Data_userTable.
             Dim n_student As Integer = 0
             For k = 0 To m_length - 1
-                If member_array(k, 0) = group_array(c, 0) And d_u > 0 Then
+                If member_array(k, 0) = group_array(c, 0) And n_user > 0 Then
                     If checkrole(userTable, member_array(k, 1)) = "STUDENT" Then n_student = n_student + 1
                 End If
             Next
