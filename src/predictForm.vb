@@ -398,26 +398,26 @@ Public Class predictForm
                         .Range("A8:A" & (nFactors + 8 - 1)).Value = factorTypes
                         With .Range("A5:B5")
                             .HorizontalAlignment = 1
-                            .VerticalAlignment = -4108
+                            .VerticalAlignment = ClassConstant.UnclassifiedConstants.xlCenter
                         End With
                         With .Range("C3:C5")
-                            .HorizontalAlignment = -4108
-                            .VerticalAlignment = -4108
+                            .HorizontalAlignment = ClassConstant.UnclassifiedConstants.xlCenter
+                            .VerticalAlignment = ClassConstant.UnclassifiedConstants.xlCenter
                         End With
                         With .Range("A3:B5")
-                            .HorizontalAlignment = -4131
-                            .VerticalAlignment = -4108
+                            .HorizontalAlignment = ClassConstant.UnclassifiedConstants.xlLeft
+                            .VerticalAlignment = ClassConstant.UnclassifiedConstants.xlCenter
                         End With
                         With .Range("C4")
                             .Style = "Neutral"
-                            .HorizontalAlignment = -4108
-                            .VerticalAlignment = -4108
+                            .HorizontalAlignment = ClassConstant.UnclassifiedConstants.xlCenter
+                            .VerticalAlignment = ClassConstant.UnclassifiedConstants.xlCenter
                             .Style = "Percent"
                             .NumberFormat = "0.0%"
                         End With
                         With .Range("A7:F7")
-                            .HorizontalAlignment = -4108
-                            .VerticalAlignment = -4108
+                            .HorizontalAlignment = ClassConstant.UnclassifiedConstants.xlCenter
+                            .VerticalAlignment = ClassConstant.UnclassifiedConstants.xlCenter
                             .Font.Bold = True
                             .Interior.ThemeColor = 3
                             .WrapText = True
