@@ -542,7 +542,7 @@ Public Class predictForm
 
                     Globals.Application.ActiveSheet.Shapes.AddChart(ClassConstant.XlChartType.xlXYScatterSmooth, leftPos + 2, topPos + 2, rightPos - leftPos - 4, bottomPos - topPos - 4).select()
                     ' The second argument plots the series by columns.
-                    Globals.Application.ActiveChart.SetSourceData(Globals.Application.Worksheets("Data_Pred_" & predNum).Range("A1: C" & (UBound(studArr, 1) + 2)), 2)
+                    Globals.Application.ActiveChart.SetSourceData(Globals.Application.Worksheets("Data_Pred_" & predNum).Range("A1: C" & (UBound(studArr, 1) + 2)), Excel.XlRowCol.xlColumns)
                     With Globals.Application.ActiveChart
                         .Parent.Name = "Pred_1_" & predNum
                         .SetElement(104)
@@ -569,7 +569,7 @@ Public Class predictForm
                     End With
 
                     Globals.Application.ActiveSheet.Shapes.AddChart(ClassConstant.XlChartType.xlXYScatter, leftPos + 2, topPos + 2, rightPos - leftPos - 4, bottomPos - topPos - 4).select()
-                    Globals.Application.ActiveChart.SetSourceData(Globals.Application.Worksheets("Data_Pred_" & predNum).Range("B1: C" & (UBound(studArr, 1) + 2)), 2)
+                    Globals.Application.ActiveChart.SetSourceData(Globals.Application.Worksheets("Data_Pred_" & predNum).Range("B1: C" & (UBound(studArr, 1) + 2)), Excel.XlRowCol.xlColumns)
                     With Globals.Application.ActiveChart
                         .Parent.Name = "Pred_2_" & predNum
                     End With
