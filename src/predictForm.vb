@@ -279,8 +279,8 @@ Public Class predictForm
                     xty = Globals.Application.WorksheetFunction.MMult(Globals.Application.WorksheetFunction.Transpose(xArr), yArr)
                     beta = Globals.Application.WorksheetFunction.MMult(xtxInv, xty)
                     ' The handler only covers the steps from here on. Errors earlier in this Sub
-                    ' are not routed to L0.
-                    On Error GoTo L0
+                    ' are not routed to ErrHandler.
+                    On Error GoTo ErrHandler
                     ReDim stdBeta(nFactors - 1)
                     ' Index with row 0 returns the whole column as a 1-based two-dimensional
                     ' array. That is why yCol(i,1) is read with i from 1 to nValid.
@@ -317,7 +317,7 @@ Public Class predictForm
                     ' WorksheetFunction.TInv is two-tailed, so the 0.025 probability is split
                     ' across both tails. The degrees of freedom are n - p - 1. When nValid is at
                     ' most nFactors + 1 this is zero or negative, the call raises an error, and
-                    ' execution goes to L0.
+                    ' execution goes to ErrHandler.
                     tCrit = Globals.Application.WorksheetFunction.TInv(0.025, nValid - nFactors - 1)
                     For i As Integer = 0 To nFactors
                         If xtxInv(i + 1, i + 1) <> 0 Then
@@ -631,7 +631,7 @@ Public Class predictForm
                     Exit Sub
 ' This restores screen updating and re-protects the workbook after a failure. Sheets already added
 ' stay in the workbook.
-L0:
+ErrHandler:
                     Globals.Application.ScreenUpdating = True
                     protectwb()
                     MsgBox("A problem occured.", MsgBoxStyle.OkOnly, "A problem occured")
