@@ -50,7 +50,7 @@ Partial Module solrazoLATool
                 Dim progmes As String = ""
                 ' The original label text is kept so that the dots replace each other instead of
                 ' piling up.
-                Dim pdata As String = frm.Label1.Text
+                Dim basetext As String = frm.Label1.Text
                 Dim i0 As Integer = 0
 
                 Dim i As Integer
@@ -193,7 +193,7 @@ Partial Module solrazoLATool
 
                             progmes = "........."
                     End Select
-                    frm.Label1.Text = pdata & progmes
+                    frm.Label1.Text = basetext & progmes
                     frm.Update()
 
                 Next
@@ -286,7 +286,7 @@ Partial Module solrazoLATool
                         End Select
                     Next
                     ' Refreshed once per date column, using the dots from the last author row.
-                    frm.Label1.Text = pdata & progmes
+                    frm.Label1.Text = basetext & progmes
                     frm.Update()
                 Next
                 Dim targetR1, targetR2 As String

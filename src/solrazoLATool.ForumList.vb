@@ -7,15 +7,15 @@ Partial Module solrazoLATool
         Dim d1 As System.DateTime = Date.Now
         Globals.Application.Worksheets("Data_df_byforum").Select()
         Globals.Application.ActiveSheet.range("A1:F1").value = New String() {"conference ID", "Group ID", "", "Conference ID", "Discussion forum ID", "Discussion forum title"}
-        Dim CAPIXml As Object
-        CAPIXml = CreateObject("MSXML2.DOMDocument")
+        Dim xmlDoc As Object
+        xmlDoc = CreateObject("MSXML2.DOMDocument")
         ' A synchronous load ensures DocumentElement is ready right after Load returns.
-        CAPIXml.async = False
-        CAPIXml.validateOnParse = False
-        CAPIXml.resolveExternals = False
-        CAPIXml.Load(filepath & "\" & fileName_DF_list_conference & ".dat")
+        xmlDoc.async = False
+        xmlDoc.validateOnParse = False
+        xmlDoc.resolveExternals = False
+        xmlDoc.Load(filepath & "\" & fileName_DF_list_conference & ".dat")
         Dim root As Object
-        root = CAPIXml.DocumentElement
+        root = xmlDoc.DocumentElement
         Dim c_length As Integer
         c_length = root.ChildNodes.length
 
@@ -37,7 +37,7 @@ Partial Module solrazoLATool
         Next
 
 
-        CAPIXml = Nothing
+        xmlDoc = Nothing
         With Globals.Application.ActiveSheet
             .Range("A2:A" & c_length + 1).value = field1
             .Range("B2:B" & c_length + 1).value = field2
@@ -54,18 +54,18 @@ Partial Module solrazoLATool
 
         Dim n As Integer
         For n = 0 To UBound(filename_DF)
-            CAPIXml = CreateObject("MSXML2.DOMDocument")
-            CAPIXml.async = False
-            CAPIXml.validateOnParse = False
-            CAPIXml.resolveExternals = False
-            CAPIXml.Load(filepath & "\" & filename_DF(n) & ".dat")
-            root = CAPIXml.DocumentElement
+            xmlDoc = CreateObject("MSXML2.DOMDocument")
+            xmlDoc.async = False
+            xmlDoc.validateOnParse = False
+            xmlDoc.resolveExternals = False
+            xmlDoc.Load(filepath & "\" & filename_DF(n) & ".dat")
+            root = xmlDoc.DocumentElement
             ' Each file needs at least two child elements, and the root and both children need at
             ' least one attribute.
             temp_conference_ID(n, 0) = root.ChildNodes.item(0).attributes.item(0).text
             temp_forum_ID(n, 0) = root.attributes.item(0).text
             temp_forum_title(n, 0) = root.ChildNodes.item(1).attributes.item(0).text
-            CAPIXml = Nothing
+            xmlDoc = Nothing
         Next
 
 
@@ -78,14 +78,14 @@ Partial Module solrazoLATool
         End With
 
 
-        Dim write_filename_row As Integer
+        Dim info_row As Integer
         With Globals.Application.Worksheets("Data_info")
             ' Takes the row after the last filled one, which assumes column A has no gaps.
-            write_filename_row = Globals.Application.WorksheetFunction.CountA(.range("A:A")) + 1
+            info_row = Globals.Application.WorksheetFunction.CountA(.range("A:A")) + 1
             Dim d2 As System.DateTime = Date.Now
             Dim used_time As System.TimeSpan
             used_time = d2 - d1
-            .Range("A" & write_filename_row & ":B" & write_filename_row).Value = New String() {System.Reflection.MethodBase.GetCurrentMethod().Name, used_time.ToString("hh\:mm\:ss")}
+            .Range("A" & info_row & ":B" & info_row).Value = New String() {System.Reflection.MethodBase.GetCurrentMethod().Name, used_time.ToString("hh\:mm\:ss")}
         End With
 
     End Sub

@@ -21,18 +21,18 @@ Partial Module solrazoLATool
         Globals.Application.ActiveSheet.range("A1:D1").value = New String() {"Group ID", "Group title", "Number of students", "Tools available"}
         Globals.Application.ActiveSheet.range("F1:G1").value = New String() {"Group ID", "Course membership ID"}
 
-        Dim CAPIXml As Object
+        Dim xmlDoc As Object
         Dim root As Object
         Dim c As Integer
         Dim k As Integer
 
         '----- group membership: GROUPID and COURSEMEMBERSHIPID of each record
-        CAPIXml = CreateObject("MSXML2.DOMDocument")
-        CAPIXml.async = False
-        CAPIXml.validateOnParse = False
-        CAPIXml.resolveExternals = False
-        CAPIXml.Load(filepath & "\" & fileName_groupMember & ".dat")
-        root = CAPIXml.DocumentElement
+        xmlDoc = CreateObject("MSXML2.DOMDocument")
+        xmlDoc.async = False
+        xmlDoc.validateOnParse = False
+        xmlDoc.resolveExternals = False
+        xmlDoc.Load(filepath & "\" & fileName_groupMember & ".dat")
+        root = xmlDoc.DocumentElement
         Dim m_length As Integer = root.ChildNodes.length
         Dim member_array(m_length - 1, 1) As Object
         For c = 0 To m_length - 1
@@ -41,15 +41,15 @@ Partial Module solrazoLATool
                 If field.baseName = "COURSEMEMBERSHIPID" Then member_array(c, 1) = field.attributes.item(0).text
             Next
         Next
-        CAPIXml = Nothing
+        xmlDoc = Nothing
 
         '----- available group tools: GROUPID and TOOLHANDLE of each record
-        CAPIXml = CreateObject("MSXML2.DOMDocument")
-        CAPIXml.async = False
-        CAPIXml.validateOnParse = False
-        CAPIXml.resolveExternals = False
-        CAPIXml.Load(filepath & "\" & fileName_groupTool & ".dat")
-        root = CAPIXml.DocumentElement
+        xmlDoc = CreateObject("MSXML2.DOMDocument")
+        xmlDoc.async = False
+        xmlDoc.validateOnParse = False
+        xmlDoc.resolveExternals = False
+        xmlDoc.Load(filepath & "\" & fileName_groupTool & ".dat")
+        root = xmlDoc.DocumentElement
         Dim t_length As Integer = root.ChildNodes.length
         Dim tool_array(t_length - 1, 1) As Object
         For c = 0 To t_length - 1
@@ -58,15 +58,15 @@ Partial Module solrazoLATool
                 If field.baseName = "TOOLHANDLE" Then tool_array(c, 1) = field.attributes.item(0).text
             Next
         Next
-        CAPIXml = Nothing
+        xmlDoc = Nothing
 
         '----- groups: the record's first attribute is the group id, TITLE its title
-        CAPIXml = CreateObject("MSXML2.DOMDocument")
-        CAPIXml.async = False
-        CAPIXml.validateOnParse = False
-        CAPIXml.resolveExternals = False
-        CAPIXml.Load(filepath & "\" & fileName_group & ".dat")
-        root = CAPIXml.DocumentElement
+        xmlDoc = CreateObject("MSXML2.DOMDocument")
+        xmlDoc.async = False
+        xmlDoc.validateOnParse = False
+        xmlDoc.resolveExternals = False
+        xmlDoc.Load(filepath & "\" & fileName_group & ".dat")
+        root = xmlDoc.DocumentElement
         Dim g_length As Integer = root.ChildNodes.length
         Dim group_array(g_length - 1, 3) As Object
         For c = 0 To g_length - 1
@@ -93,21 +93,21 @@ Partial Module solrazoLATool
             Next
             group_array(c, 3) = str_tools
         Next
-        CAPIXml = Nothing
+        xmlDoc = Nothing
 
         With Globals.Application.ActiveSheet
             If g_length > 0 Then .Range("A2:D" & g_length + 1).value = group_array
             If m_length > 0 Then .Range("F2:G" & m_length + 1).value = member_array
         End With
 
-        Dim write_filename_row As Integer
+        Dim info_row As Integer
         With Globals.Application.Worksheets("Data_info")
             ' Takes the row after the last filled one, which assumes column A has no gaps.
-            write_filename_row = Globals.Application.WorksheetFunction.CountA(.range("A:A")) + 1
+            info_row = Globals.Application.WorksheetFunction.CountA(.range("A:A")) + 1
             Dim d2 As System.DateTime = Date.Now
             Dim used_time As System.TimeSpan
             used_time = d2 - d1
-            .Range("A" & write_filename_row & ":B" & write_filename_row).Value = New String() {System.Reflection.MethodBase.GetCurrentMethod().Name, used_time.ToString("hh\:mm\:ss")}
+            .Range("A" & info_row & ":B" & info_row).Value = New String() {System.Reflection.MethodBase.GetCurrentMethod().Name, used_time.ToString("hh\:mm\:ss")}
         End With
     End Sub
 
@@ -133,16 +133,16 @@ Partial Module solrazoLATool
         Dim tempbasestr As String = frm.Label1.Text
         Dim row_post As Integer = 2
 
-        Dim CAPIXml As Object
+        Dim xmlDoc As Object
         Dim root As Object
         Dim n As Integer
         For n = 0 To UBound(filename_DF)
-            CAPIXml = CreateObject("MSXML2.DOMDocument")
-            CAPIXml.async = False
-            CAPIXml.validateOnParse = False
-            CAPIXml.resolveExternals = False
-            CAPIXml.Load(filepath & "\" & filename_DF(n) & ".dat")
-            root = CAPIXml.DocumentElement
+            xmlDoc = CreateObject("MSXML2.DOMDocument")
+            xmlDoc.async = False
+            xmlDoc.validateOnParse = False
+            xmlDoc.resolveExternals = False
+            xmlDoc.Load(filepath & "\" & filename_DF(n) & ".dat")
+            root = xmlDoc.DocumentElement
             ' Same positions as step_3_2_2: the root's attribute is the forum id, the second child's
             ' attribute the forum title.
             Dim forum_ID As String = root.attributes.item(0).text
@@ -240,21 +240,21 @@ Partial Module solrazoLATool
                 End With
                 row_post = row_post + msg_count
             End If
-            CAPIXml = Nothing
+            xmlDoc = Nothing
         Next n
 
         If row_post > 2 Then
             Globals.Application.ActiveSheet.Range("F2:F" & row_post - 1).NumberFormat = "yyyy-mm-dd hh:mm:ss"
         End If
 
-        Dim write_filename_row As Integer
+        Dim info_row As Integer
         With Globals.Application.Worksheets("Data_info")
             ' Takes the row after the last filled one, which assumes column A has no gaps.
-            write_filename_row = Globals.Application.WorksheetFunction.CountA(.range("A:A")) + 1
+            info_row = Globals.Application.WorksheetFunction.CountA(.range("A:A")) + 1
             Dim d2 As System.DateTime = Date.Now
             Dim used_time As System.TimeSpan
             used_time = d2 - d1
-            .Range("A" & write_filename_row & ":B" & write_filename_row).Value = New String() {System.Reflection.MethodBase.GetCurrentMethod().Name, used_time.ToString("hh\:mm\:ss")}
+            .Range("A" & info_row & ":B" & info_row).Value = New String() {System.Reflection.MethodBase.GetCurrentMethod().Name, used_time.ToString("hh\:mm\:ss")}
         End With
     End Sub
 
