@@ -419,41 +419,41 @@ Public Class predictForm
                             .HorizontalAlignment = ClassConstant.UnclassifiedConstants.xlCenter
                             .VerticalAlignment = ClassConstant.UnclassifiedConstants.xlCenter
                             .Font.Bold = True
-                            .Interior.ThemeColor = 3
+                            .Interior.ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark2
                             .WrapText = True
                             With .Borders(ClassConstant.XlBordersIndex.xlEdgeLeft)
                                 .LineStyle = ClassConstant.XlLineStyle.xlContinuous
-                                .ThemeColor = 1
+                                .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                                 .TintAndShade = 0
                                 .Weight = ClassConstant.XlBorderWeight.xlThin
                             End With
                             With .Borders(ClassConstant.XlBordersIndex.xlEdgeTop)
                                 .LineStyle = ClassConstant.XlLineStyle.xlContinuous
-                                .ThemeColor = 1
+                                .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                                 .TintAndShade = 0
                                 .Weight = ClassConstant.XlBorderWeight.xlThin
                             End With
                             With .Borders(ClassConstant.XlBordersIndex.xlEdgeBottom)
                                 .LineStyle = ClassConstant.XlLineStyle.xlContinuous
-                                .ThemeColor = 1
+                                .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                                 .TintAndShade = 0
                                 .Weight = ClassConstant.XlBorderWeight.xlThin
                             End With
                             With .Borders(ClassConstant.XlBordersIndex.xlEdgeRight)
                                 .LineStyle = ClassConstant.XlLineStyle.xlContinuous
-                                .ThemeColor = 1
+                                .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                                 .TintAndShade = 0
                                 .Weight = ClassConstant.XlBorderWeight.xlThin
                             End With
                             With .Borders(ClassConstant.XlBordersIndex.xlInsideVertical)
                                 .LineStyle = ClassConstant.XlLineStyle.xlContinuous
-                                .ThemeColor = 1
+                                .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                                 .TintAndShade = 0
                                 .Weight = ClassConstant.XlBorderWeight.xlThin
                             End With
                             With .Borders(ClassConstant.XlBordersIndex.xlInsideHorizontal)
                                 .LineStyle = ClassConstant.XlLineStyle.xlContinuous
-                                .ThemeColor = 1
+                                .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                                 .TintAndShade = 0
                                 .Weight = ClassConstant.XlBorderWeight.xlThin
                             End With

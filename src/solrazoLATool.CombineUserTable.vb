@@ -96,13 +96,13 @@ Partial Module solrazoLATool
             End With
             With .Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlInsideVertical)
                 .LineStyle = Microsoft.Office.Interop.Excel.XlLineStyle.xlContinuous
-                .ThemeColor = 1
+                .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                 .TintAndShade = 0
                 .Weight = Microsoft.Office.Interop.Excel.XlBorderWeight.xlThin
             End With
             With .Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlInsideHorizontal)
                 .LineStyle = Microsoft.Office.Interop.Excel.XlLineStyle.xlContinuous
-                .ThemeColor = 1
+                .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                 .TintAndShade = 0
                 .Weight = Microsoft.Office.Interop.Excel.XlBorderWeight.xlThin
             End With
@@ -144,13 +144,13 @@ Partial Module solrazoLATool
         With Application.ActiveSheet.Range("A3", "S" & numUser_UT + 3 + 2 - 1)
             With .Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlInsideVertical)
                 .LineStyle = Microsoft.Office.Interop.Excel.XlLineStyle.xlContinuous
-                .ThemeColor = 1
+                .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                 .TintAndShade = 0
                 .Weight = Microsoft.Office.Interop.Excel.XlBorderWeight.xlThin
             End With
             With .Borders(Microsoft.Office.Interop.Excel.XlBordersIndex.xlInsideHorizontal)
                 .LineStyle = Microsoft.Office.Interop.Excel.XlLineStyle.xlContinuous
-                .ThemeColor = 1
+                .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                 .TintAndShade = 0
                 .Weight = Microsoft.Office.Interop.Excel.XlBorderWeight.xlThin
             End With

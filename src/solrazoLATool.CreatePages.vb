@@ -131,13 +131,13 @@ Partial Module solrazoLATool
                 .LineStyle = XlLineStyle.xlContinuous
                 ' Theme colour 1 is the fill's base colour before darkening, so these inside lines
                 ' come out lighter than the fill.
-                .ThemeColor = 1
+                .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                 .TintAndShade = 0
                 .Weight = XlBorderWeight.xlThin
             End With
             With .Range("A3:C4").Borders(XlBordersIndex.xlInsideHorizontal)
                 .LineStyle = XlLineStyle.xlContinuous
-                .ThemeColor = 1
+                .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                 .TintAndShade = 0
                 .Weight = XlBorderWeight.xlThin
             End With
@@ -150,13 +150,13 @@ Partial Module solrazoLATool
             End With
             With .Range("E3:F4").Borders(XlBordersIndex.xlInsideVertical)
                 .LineStyle = XlLineStyle.xlContinuous
-                .ThemeColor = 1
+                .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                 .TintAndShade = 0
                 .Weight = XlBorderWeight.xlThin
             End With
             With .Range("E3:F4").Borders(XlBordersIndex.xlInsideHorizontal)
                 .LineStyle = XlLineStyle.xlContinuous
-                .ThemeColor = 1
+                .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                 .TintAndShade = 0
                 .Weight = XlBorderWeight.xlThin
             End With
@@ -215,7 +215,7 @@ Partial Module solrazoLATool
             With Globals.Application.Selection
                 .Interior.Pattern = ClassConstant.XlPattern.xlPatternSolid
                 .Interior.PatternColorIndex = ClassConstant.UnclassifiedConstants.xlAutomatic
-                .Interior.ThemeColor = 1 'set to white
+                .Interior.ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1 'set to white
                 .Interior.TintAndShade = 0
                 .Interior.PatternTintAndShade = 0
             End With
@@ -239,7 +239,7 @@ Partial Module solrazoLATool
             With Globals.Application.Selection
                 .Interior.Pattern = ClassConstant.XlPattern.xlPatternSolid
                 .Interior.PatternColorIndex = ClassConstant.UnclassifiedConstants.xlAutomatic
-                .Interior.ThemeColor = 1
+                .Interior.ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                 .Interior.TintAndShade = 0
                 .Interior.PatternTintAndShade = 0
             End With
@@ -265,14 +265,14 @@ Partial Module solrazoLATool
             'inside vertical border
             With .Borders(XlBordersIndex.xlInsideVertical)
                 .LineStyle = XlLineStyle.xlContinuous
-                .ThemeColor = 1
+                .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                 .TintAndShade = 0
                 .Weight = XlBorderWeight.xlThin
             End With
             'inside horizontal border
             With .Borders(XlBordersIndex.xlInsideHorizontal)
                 .LineStyle = XlLineStyle.xlContinuous
-                .ThemeColor = 1
+                .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                 .TintAndShade = 0
                 .Weight = XlBorderWeight.xlThin
             End With
@@ -396,14 +396,14 @@ Partial Module solrazoLATool
             'InsideVertical border
             With .Borders(XlBordersIndex.xlInsideVertical)
                 .LineStyle = XlLineStyle.xlContinuous
-                .ThemeColor = 1
+                .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                 .TintAndShade = 0
                 .Weight = XlBorderWeight.xlThin
             End With
             'InsideHorizontal border
             With .Borders(XlBordersIndex.xlInsideHorizontal)
                 .LineStyle = XlLineStyle.xlContinuous
-                .ThemeColor = 1
+                .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                 .TintAndShade = 0
                 .Weight = XlBorderWeight.xlThin
             End With

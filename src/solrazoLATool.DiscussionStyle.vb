@@ -29,7 +29,7 @@ Partial Module solrazoLATool
                 For Each edge In edges
                     With .Borders(edge)
                         .LineStyle = Microsoft.Office.Interop.Excel.XlLineStyle.xlContinuous
-                        .ThemeColor = 1
+                        .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                         .TintAndShade = 0
                         .Weight = Microsoft.Office.Interop.Excel.XlBorderWeight.xlThin
                     End With

@@ -68,37 +68,37 @@ Partial Module solrazoLATool
                 .Interior.ThemeColor = XlThemeColor.xlThemeColorDark2
                 With .Borders(xlEdgeLeft)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlEdgeTop)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlEdgeBottom)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlEdgeRight)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlInsideVertical)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlInsideHorizontal)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
@@ -109,37 +109,37 @@ Partial Module solrazoLATool
                 .Interior.ThemeColor = XlThemeColor.xlThemeColorDark2
                 With .Borders(xlEdgeLeft)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlEdgeTop)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlEdgeBottom)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlEdgeRight)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlInsideVertical)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlInsideHorizontal)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
@@ -151,37 +151,37 @@ Partial Module solrazoLATool
                 .Interior.ThemeColor = XlThemeColor.xlThemeColorDark2
                 With .Borders(xlEdgeLeft)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlEdgeTop)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlEdgeBottom)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlEdgeRight)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlInsideVertical)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlInsideHorizontal)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
@@ -196,37 +196,37 @@ Partial Module solrazoLATool
                 .Interior.ThemeColor = XlThemeColor.xlThemeColorDark2
                 With .Borders(xlEdgeLeft)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlEdgeTop)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlEdgeBottom)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlEdgeRight)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlInsideVertical)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlInsideHorizontal)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
@@ -251,37 +251,37 @@ Partial Module solrazoLATool
             With .range("C10")
                 With .Borders(xlEdgeLeft)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlEdgeTop)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlEdgeBottom)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlEdgeRight)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlInsideVertical)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With
                 With .Borders(xlInsideHorizontal)
                     .LineStyle = xlContinuous
-                    .ThemeColor = 1
+                    .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
                     .TintAndShade = 0
                     .Weight = xlThin
                 End With

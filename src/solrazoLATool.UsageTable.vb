@@ -142,42 +142,42 @@ Partial Module solrazoLATool
 
         With Globals.Application.Selection.Borders(XlBordersIndex.xlEdgeLeft)
             .LineStyle = XlLineStyle.xlContinuous
-            .ThemeColor = 1
+            .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
             .TintAndShade = 0
             .Weight = XlBorderWeight.xlThin
         End With
 
         With Globals.Application.Selection.Borders(XlBordersIndex.xlEdgeTop)
             .LineStyle = XlLineStyle.xlContinuous
-            .ThemeColor = 1
+            .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
             .TintAndShade = 0
             .Weight = XlBorderWeight.xlThin
         End With
 
         With Globals.Application.Selection.Borders(XlBordersIndex.xlEdgeBottom)
             .LineStyle = XlLineStyle.xlContinuous
-            .ThemeColor = 1
+            .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
             .TintAndShade = 0
             .Weight = XlBorderWeight.xlThin
         End With
 
         With Globals.Application.Selection.Borders(XlBordersIndex.xlEdgeRight)
             .LineStyle = XlLineStyle.xlContinuous
-            .ThemeColor = 1
+            .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
             .TintAndShade = 0
             .Weight = XlBorderWeight.xlThin
         End With
 
         With Globals.Application.Selection.Borders(XlBordersIndex.xlInsideVertical)
             .LineStyle = XlLineStyle.xlContinuous
-            .ThemeColor = 1
+            .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
             .TintAndShade = 0
             .Weight = XlBorderWeight.xlThin
         End With
 
         With Globals.Application.Selection.Borders(XlBordersIndex.xlInsideHorizontal)
             .LineStyle = XlLineStyle.xlContinuous
-            .ThemeColor = 1
+            .ThemeColor = ClassConstant.XlThemeColor.xlThemeColorDark1
             .TintAndShade = 0
             .Weight = XlBorderWeight.xlThin
         End With
